@@ -1,0 +1,29 @@
+using IXRIRIO.SIT;
+namespace SIT_TrovisView
+{
+    public class CShellEx : CModuleEx
+    {
+
+        private static bool m_bUninstalled;
+        public static bool uninstalled
+        {
+            get
+            {
+                return m_bUninstalled;
+            }
+        }
+
+        public override void addInstallStepsAfterInstall()
+        {
+            CInstallLog.writeLogLine("CShellEx::addInstallStepsAfterInstall");
+            CMoveFileEx.setRestartNeeded();
+        }
+
+        public override void addUninstallStepsAfterUninstall()
+        {
+            CInstallLog.writeLogLine("CShellEx::addUninstallStepsAfterUninstall");
+            CMoveFileEx.setRestartNeeded();
+            m_bUninstalled = true;
+        }
+    }
+}

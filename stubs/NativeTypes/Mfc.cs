@@ -1,0 +1,31 @@
+// Stands in for the MFC types of the Windows host (mfc110.dll, afxwin.h/afxctl.h/afxdisp.h) that 006_part/src/Module_VC11.cs
+// names. Opaque: Module only passes pointers to them on to native functions or reads them at fixed x86 offsets.
+internal struct CObject { }
+internal struct CCmdTarget { }
+internal struct CWnd { }
+internal struct CWinApp { }
+internal struct COleControlModule { }
+internal struct COleControl { }
+internal struct COleControlSite { }
+internal struct COleControlContainer { }
+internal struct COleObjectFactory { }
+internal struct COlePropertyPage { }
+internal struct COccManager { }
+internal struct CRuntimeClass { }
+internal struct CDataExchange { }
+internal struct CPropExchange { }
+internal struct CDumpContext { }
+internal struct CArchive { }
+internal struct CFile { }
+internal struct CException { }
+internal struct CDC { }
+internal struct CClientDC { }
+internal struct CTypeLibCache { }
+internal struct CWinFormsControlSite { }
+internal struct AFX_MODULE_STATE { }
+internal struct _AFX_THREAD_STATE { }
+internal struct AFX_MAINTAIN_STATE2 { }
+internal struct AFX_MSGMAP { }
+internal struct AFX_DISPMAP { }
+internal struct AFX_EVENTMAP { }
+internal struct AFX_INTERFACEMAP { }

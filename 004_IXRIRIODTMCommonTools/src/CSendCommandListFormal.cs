@@ -1,4 +1,4 @@
-using CANSI = IXRIRIO.AnsiC.CAnsiCFormatter;
+using CANSI = IXRIRIO.CommonTools2.CAnsiCFormatter;
 
 namespace IXRIRIO.DTMCommonTools
 {

@@ -538,11 +538,11 @@ Public Class CRTDtmInformation
                 lDataInfoXml = .GetInstanceXMLForm("DTMInformation")
 
                 'replace all references of the composite xml ...
-                .ReplaceXMLFormTag(lDataInfoXml, "DTMName", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmName))
-                .ReplaceXMLFormTag(lDataInfoXml, "DTMVendor", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmVendor))
-                .ReplaceXMLFormTag(lDataInfoXml, "DTMVersion", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmVersion))
-                .ReplaceXMLFormTag(lDataInfoXml, "DTMDate", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmDate))
-                .ReplaceXMLFormTag(lDataInfoXml, "DTMDescriptor", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmDescriptor))
+                .ReplaceXMLFormTag(lDataInfoXml, "DTMName", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmName))
+                .ReplaceXMLFormTag(lDataInfoXml, "DTMVendor", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmVendor))
+                .ReplaceXMLFormTag(lDataInfoXml, "DTMVersion", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmVersion))
+                .ReplaceXMLFormTag(lDataInfoXml, "DTMDate", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmDate))
+                .ReplaceXMLFormTag(lDataInfoXml, "DTMDescriptor", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmDescriptor))
                 .ReplaceXMLFormTag(lDataInfoXml, "XMLDataPath", .XMLFormPath)
                 .ReplaceXMLFormTag(lDataInfoXml, "AppPath", .AppPath)
                 ' References are resolved only after every tag is filled, so they act on the

@@ -96,7 +96,7 @@ Public Class CRTContext
         Dim defaultDialogResult As DialogResult = DialogResult.None
         ' This maps the default-button position to the DialogResult of that button for each button
         ' set. Positions not present in a set fall back to Button1.
-        Select Case (rtMsg.MessageButtons())
+        Select Case (rtMsg.MessageButtons)
             Case MessageBoxButtons.AbortRetryIgnore
                 Select Case (aDefButton)
                     Case MessageBoxDefaultButton.Button2
@@ -356,6 +356,7 @@ Public Class CRTContext
 
 #Region "Member declarations"
 
+    Private m_Tracer As Tracing.CMethodTracer = New Tracing.CMethodTracer(Nothing)
     Private m_Communicator As CRTCommunicator = New CRTCommunicator(Me)
     Private m_DtmDataState As CRTDtmDataState = New CRTDtmDataState(Me)
     Private m_DtmDeviceInfo As CRTDtmInit = New CRTDtmInit
@@ -379,7 +380,6 @@ Public Class CRTContext
     Private m_XMLHelpers As CRTXmlHelpers = New CRTXmlHelpers()
     Private m_DtmInterface As CRTDtmInterface = Nothing
 
-    Private m_Tracer As Tracing.CMethodTracer = New Tracing.CMethodTracer(Nothing)
 #End Region
 
 #Region "Member definitions"

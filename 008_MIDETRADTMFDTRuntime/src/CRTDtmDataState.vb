@@ -42,11 +42,11 @@ Public Class CRTDtmDataState
 
     ''' <summary>
     ''' The lock is refused, and the count left unchanged, in the zombie state or for a user
-    ''' level of None or lower.
+    ''' level of Observer or lower.
     ''' </summary>
     Public Function LockData() As Boolean
         If m_FdtDataSetState = RTDtmDataSetState.dssZombie Or _
-                        m_RTContext.UserInformation.UserLevel <= UserLevels.None Then
+                        m_RTContext.UserInformation.UserLevel <= CRTUserInformation.RTDtmUserLevel.dulObserver Then
             LockData = False
             Exit Function
         End If

@@ -144,15 +144,15 @@ Public Class CRTDtmDocumentation
 
                 .ReplaceXMLFormTag(aWorkXMLString, "XMLDataPath", .XMLFormPath)
                 .ReplaceXMLFormTag(aWorkXMLString, "AppPath", .AppPath)
-                .ReplaceXMLFormTag(aWorkXMLString, "DTMName", RTContext.DataModel.Item( _
+                .ReplaceXMLFormTag(aWorkXMLString, "DTMName", RTContext.DataModel.DtmProperty( _
                                   IRTDataModel.RTDtmPropertyKey.DtmName))
-                .ReplaceXMLFormTag(aWorkXMLString, "DTMVendor", RTContext.DataModel.Item( _
+                .ReplaceXMLFormTag(aWorkXMLString, "DTMVendor", RTContext.DataModel.DtmProperty( _
                                   IRTDataModel.RTDtmPropertyKey.DtmVendor))
-                .ReplaceXMLFormTag(aWorkXMLString, "DTMVersion", RTContext.DataModel.Item( _
+                .ReplaceXMLFormTag(aWorkXMLString, "DTMVersion", RTContext.DataModel.DtmProperty( _
                                   IRTDataModel.RTDtmPropertyKey.DtmVersion))
-                .ReplaceXMLFormTag(aWorkXMLString, "DTMDate", RTContext.DataModel.Item( _
+                .ReplaceXMLFormTag(aWorkXMLString, "DTMDate", RTContext.DataModel.DtmProperty( _
                                   IRTDataModel.RTDtmPropertyKey.DtmDate))
-                .ReplaceXMLFormTag(aWorkXMLString, "DTMDescriptor", RTContext.DataModel.Item( _
+                .ReplaceXMLFormTag(aWorkXMLString, "DTMDescriptor", RTContext.DataModel.DtmProperty( _
                                   IRTDataModel.RTDtmPropertyKey.DtmDescriptor))
 
                 Dim di As CRTDtmInit = RTContext.DtmDeviceInfo()

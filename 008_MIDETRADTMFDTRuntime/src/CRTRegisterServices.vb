@@ -17,6 +17,7 @@ Public Class CRTRegisterServices
         ProfibusDpv0 = &H10
         ProfibusDpv1 = &H20
         FFH1 = &H100
+        MIDETRADtmFF = FFH1 : DPF_CommProtocolID_SimpleConfigID = FFH1
         FFHSE = &H200
 
         ''' <summary>

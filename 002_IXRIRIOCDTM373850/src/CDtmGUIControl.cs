@@ -2,7 +2,6 @@ using System;
 using System.Runtime.InteropServices;
 
 using MIDETRA.DTM.DeviceDTM.Presentation;
-using MIDETRA.DTM.FDT.Presentation.InformationDtmInterface;
 using MIDETRA.DTM.FDT.Runtime;
 
 namespace IXRIRIO.CDTM3738_50

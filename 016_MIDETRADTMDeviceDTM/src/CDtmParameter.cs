@@ -88,7 +88,7 @@ namespace MIDETRA.DTM.DeviceDTM.Business
         public bool WriteToDocVariable(XmlElement aDOMNode)
         {
             CRTXmlHelpers xml = m_Model.RTContext.XmlHelpers;
-            xml.AddAttribute("value", m_Model.Convert(this, true, Value), aDOMNode);
+            xml.AddAttribute("value", m_Model.Convert(this, true, Value) ?? Value, aDOMNode);
             if (this["unit"].Length > 0)
                 xml.AddAttribute("unit", this["unit"], aDOMNode);
             return true;

@@ -37,7 +37,9 @@ namespace MIDETRA.DTM.DeviceDTM.Business
             xml.SharedXMLFormPath = Path.Combine(runtimePath, "XMLData");
             xml.XMLFormPath = Path.Combine(m_InstallationPath, GetType().Name);
             RTContext.Communicator.CommunicationSink = new CRTFdtCommunicationInterface(RTContext);
-            RTContext.DataModel = CreateDataModel(RTContext);
+            CDtmDataModel model = CreateDataModel(RTContext);
+            RTContext.DataModel = model;
+            RTContext.Communicator.CommProtocolObject = model.CreateCommProtocol();
             RTContext.FunctionMan = new CDtmFunctionMan(RTContext);
         }
     }

@@ -5,6 +5,7 @@ using System.Globalization;
 using System.IO;
 using System.Xml;
 using MIDETRA.DTM.FDT.Runtime;
+using MIDETRA.DTM.FDT.Runtime.Comm;
 using MIDETRA.DTM.PrivateFunctions;
 
 namespace MIDETRA.DTM.DeviceDTM.Business
@@ -27,6 +28,7 @@ namespace MIDETRA.DTM.DeviceDTM.Business
         private readonly Hashtable m_DeviceData = new Hashtable();
         private CRTDtmDataState.RTDtmDataSetState m_DataSetState = CRTDtmDataState.RTDtmDataSetState.dssDefault;
         private readonly CAppEnvironment m_AppEnvironment;
+        private CDtmCommunication m_Communication;
 
         public CDtmDataModel(CRTContext aRTContext)
         {
@@ -74,6 +76,13 @@ namespace MIDETRA.DTM.DeviceDTM.Business
         public List<CPrivateFunction> Functions
         {
             get { return m_Functions; }
+        }
+
+        /// <summary>The parameter with the id that argument lists and communication items name.</summary>
+        public CDtmParameter GetParameter(string aID)
+        {
+            CDtmParameter parameter;
+            return m_ById.TryGetValue(aID, out parameter) ? parameter : null;
         }
 
         public CDtmParameter Lookup(string aFullName)
@@ -215,14 +224,67 @@ namespace MIDETRA.DTM.DeviceDTM.Business
             SetDefaults();
         }
 
-        public virtual bool TriggerUpDownload(string aInvokeId, string aParameterPath, bool abDownload)
+        /// <summary>
+        /// Starts the upload (or download) of the parameters under the path; a download leaves read-only
+        /// parameters out.
+        /// </summary>
+        public bool TriggerUpDownload(string aInvokeId, string aParameterPath, bool abDownload)
         {
-            return false;
+            List<IRTCommand> commands = new List<IRTCommand>();
+            List<CDtmParameter> items = new List<CDtmParameter>();
+            IRTParameterList list = GetParameterList(aParameterPath);
+            CollectLeaves(list, (CDtmParameter)list.First(), items);
+            foreach (CDtmParameter parameter in items)
+            {
+                IRTCommand command = abDownload ? CreateCommand(parameter.ID, parameter.Value, false) : CreateCommand(parameter.ID, null, true);
+                if (command != null && !(abDownload && (parameter.Flags & TParameterFlags.ReadOnly) != 0))
+                    commands.Add(command);
+            }
+            CDtmCommandList commandList = new CDtmCommandList(commands, abDownload);
+            return abDownload ? m_RTContext.OnlineParameters.DownloadRequest(aInvokeId, commandList, false)
+                              : m_RTContext.OnlineParameters.UploadRequest(aInvokeId, commandList, false);
         }
 
-        public virtual bool CancelUpDownload(string aInvokeId)
+        private static void CollectLeaves(IRTParameterList aList, CDtmParameter aParameter, List<CDtmParameter> aLeaves)
         {
-            return false;
+            for (; aParameter != null; aParameter = (CDtmParameter)aList.NextOf(aParameter))
+                if (aParameter.IsDirectory)
+                    CollectLeaves(aList, (CDtmParameter)aList.FirstChildOf(aParameter), aLeaves);
+                else
+                    aLeaves.Add(aParameter);
+        }
+
+        public bool CancelUpDownload(string aInvokeId)
+        {
+            return m_RTContext.OnlineParameters.CancelUpDownload(aInvokeId);
+        }
+
+        /// <summary>The protocol of the device's bus; none in a model without communication.</summary>
+        public virtual CRTCommProtocol CreateCommProtocol()
+        {
+            return null;
+        }
+
+        /// <summary>
+        /// A command that reads (aValue null) or writes one item: a parameter id, or an object index the
+        /// bus addresses directly; aStore: the value read goes into the parameter.
+        /// </summary>
+        public virtual IRTCommand CreateCommand(string aItem, string aValue, bool aStore)
+        {
+            return null;
+        }
+
+        /// <summary>The private functions' connection to the device while the frame has set a channel.</summary>
+        public ICommunication Communication
+        {
+            get
+            {
+                if (m_RTContext.Communicator.FdtCommunication == null || CreateCommProtocol() == null)
+                    return null;
+                if (m_Communication == null)
+                    m_Communication = new CDtmCommunication(this);
+                return m_Communication;
+            }
         }
 
         public IRTParameterList GetParameterList(string aParameterPath, CRTFunctionCall aFunctionCall = null)

@@ -180,7 +180,7 @@ namespace MIDETRA.DTM.DeviceDTM.Business
 
         public ICommunication Communication
         {
-            get { return null; }
+            get { return m_Model.Communication; }
         }
 
         public DialogResult ShowMessage(string a_strText, string a_strCaption, MessageBoxButtons a_buttons, MessageBoxIcon a_icon, MessageBoxDefaultButton a_defaultButton)

@@ -107,6 +107,22 @@ namespace FdtFrame
             return dtm.Config(UserInformation(aUserLevel)) && dtm.SetLanguage(1033);
         }
 
+        /// <summary>Pumps the frame's messages until an event starting with aEvent arrives after event number aFrom.</summary>
+        public bool WaitFor(string aEvent, int aFrom, int aTimeout = 20000)
+        {
+            DateTime end = DateTime.Now.AddMilliseconds(aTimeout);
+            while (DateTime.Now < end)
+            {
+                lock (Events)
+                    for (int i = aFrom; i < Events.Count; i++)
+                        if (Events[i].StartsWith(aEvent))
+                            return true;
+                System.Windows.Forms.Application.DoEvents();
+                System.Threading.Thread.Sleep(5);
+            }
+            return false;
+        }
+
         public static byte[] Save(object aDtm)
         {
             CComStream stream = new CComStream(new byte[0]);

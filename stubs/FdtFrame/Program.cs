@@ -1,6 +1,7 @@
 // Stand-in for an FDT frame application: FdtFrame.exe <ProgId> [--user <level>] [call ...] starts the driver with
 // that ProgId and makes the calls given, printing each result and each frame event.
 using System;
+using System.Collections.Generic;
 using System.IO;
 using Jigfdt.Fdt100;
 using Microsoft.Win32;
@@ -14,17 +15,20 @@ namespace FdtFrame
         {
             if (args.Length == 0)
             {
-                Console.WriteLine("usage: FdtFrame.exe <ProgId> [--user <level>] [info | functions | get <path> | set <path> <xml-file> | doc | invoke <functionId> | register | unregister | save <file> | load <file> | release] ...");
+                Console.WriteLine("usage: FdtFrame.exe <ProgId> [--user <level>] [--lack <device index>] [info | functions | get <path> | set <path> <xml-file> | doc | invoke <functionId> | register | unregister | save <file> | load <file> | connect | upload [path] | download [path] | cancel | disconnect | release] ...");
                 return 2;
             }
             string folder = AppDomain.CurrentDomain.BaseDirectory;
             string user = "planningEngineer";
             int next = 1;
-            if (args.Length > 2 && args[1] == "--user")
-            {
-                user = args[2];
-                next = 3;
-            }
+            int lack = -1;
+            for (; next + 1 < args.Length && args[next].StartsWith("--"); next += 2)
+                if (args[next] == "--user")
+                    user = args[next + 1];
+                else if (args[next] == "--lack")
+                    lack = int.Parse(args[next + 1]);
+            CFdtChannel channel = null;
+            string invokeId = null;
             CFrame frame = new CFrame(Console.Out);
             object dtm = CFrame.CreateDtm(args[0], folder);
             Console.WriteLine("start: " + frame.Start(dtm, "TAG1", user));
@@ -76,6 +80,37 @@ namespace FdtFrame
                             RegistryKey registered = Registry.ClassesRoot.OpenSubKey(key + "\\Implemented Categories");
                             Console.WriteLine(call + " " + type.FullName + ": " + (registered == null ? "-" : string.Join(" ", registered.GetSubKeyNames())));
                         }
+                        break;
+                    case "connect":
+                        CFFDevice device = new CFFDevice(Path.Combine(Path.Combine(folder, dtm.GetType().Name), "Device.xml"),
+                            new Dictionary<string, string> { { "RATED_TRAVEL", "30" }, { "TAG_DESC", "FV-101" } });
+                        device.Store.Remove(lack);
+                        channel = new CFdtChannel(device);
+                        Console.WriteLine("connect: " + ((IDtm)dtm).SetCommunication(channel));
+                        break;
+                    case "upload":
+                    case "download":
+                        string upPath = i + 1 < args.Length && args[i + 1].StartsWith("/") ? args[++i] : "/";
+                        int from = frame.Events.Count;
+                        invokeId = Guid.NewGuid().ToString();
+                        bool started = call == "upload" ? ((IDtmOnlineParameter)dtm).UploadRequest(invokeId, upPath) : ((IDtmOnlineParameter)dtm).DownloadRequest(invokeId, upPath);
+                        Console.WriteLine(call + ": " + started);
+                        if (started && !(i + 1 < args.Length && args[i + 1] == "cancel"))
+                        {
+                            frame.WaitFor(call == "upload" ? "OnUploadFinished" : "OnDownloadFinished", from);
+                            frame.WaitFor("OnOnlineStateChanged(False)", from);
+                        }
+                        break;
+                    case "cancel":
+                        from = frame.Events.Count;
+                        Console.WriteLine("cancel: " + ((IDtmOnlineParameter)dtm).CancelAction(invokeId));
+                        frame.WaitFor("OnOnlineStateChanged(False)", from, 2000);
+                        break;
+                    case "disconnect":
+                        from = frame.Events.Count;
+                        Console.WriteLine("disconnect: " + ((IDtm)dtm).PrepareToReleaseCommunication());
+                        frame.WaitFor("OnPreparedToReleaseCommunication", from);
+                        Console.WriteLine("disconnect: " + ((IDtm)dtm).ReleaseCommunication());
                         break;
                     case "release":
                         Console.WriteLine("release: " + ((IDtm)dtm).PrepareToRelease());

@@ -11,7 +11,8 @@ namespace MIDETRA.DTM.DeviceDTM.Business
 {
     /// <summary>
     /// A private function the description names: Method ("Namespace.Class.Method") with its argument list, and
-    /// what it is for (Kind: rule, convert, limit, gui, invoke).
+    /// what it is for (Kind: rule, convert, limit, gui, invoke). The list is the attribute "args" (separated by
+    /// blanks) or, for constants with blanks, one Arg element per argument.
     /// </summary>
     public class CPrivateFunction
     {
@@ -22,6 +23,13 @@ namespace MIDETRA.DTM.DeviceDTM.Business
         {
             m_Description = aDescription;
             Arguments = aDescription.GetAttribute("args").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+            XmlNodeList args = aDescription.SelectNodes("Arg");
+            if (args.Count > 0)
+            {
+                Arguments = new string[args.Count];
+                for (int i = 0; i < args.Count; i++)
+                    Arguments[i] = args[i].InnerText;
+            }
         }
 
         public readonly string[] Arguments;

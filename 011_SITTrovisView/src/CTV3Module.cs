@@ -2,7 +2,6 @@ using System.Windows.Forms;
 
 using IXRIRIO;
 using IXRIRIO.SIT;
-using IXRIRIO.Graphics;
 
 namespace SIT_TrovisView
 {

@@ -776,7 +776,7 @@ Public Class CRTByteStream
 
         With Writer
             If aEncoding = RTByteStreamStringCoding.bsscPackedASCII Then
-                Dim nLen As Integer = nByteLength \ 12
+                Dim nLen As Integer = nByteLength * 4 \ 3
                 If aValue.Length < nLen Then
                     aValue &= New String(" "c, nLen - aValue.Length)
                 End If

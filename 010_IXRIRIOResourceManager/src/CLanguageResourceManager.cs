@@ -8,6 +8,7 @@ using IXRIRIO.TurboDataSet;
 using System.Globalization;
 using System.Collections;
 using Microsoft.Win32;
+using System.Collections.Specialized;
 
 namespace IXRIRIO.ResourceManager {
 	public class CLanguageResourceManager {
@@ -52,7 +53,7 @@ namespace IXRIRIO.ResourceManager {
 		public CLanguageResourceManager(String a_strXMLFile) {
 
 			// Try to determine the path from the filename
-			int pos = a_strXMLFile.LastIndexOf("\\");
+			int pos = a_strXMLFile.LastIndexOfAny(new char[] { '\\', '/' });
 			string path ="";
 			string filenameWithoutPath =a_strXMLFile;
 			if (pos>=0) {
@@ -72,7 +73,7 @@ namespace IXRIRIO.ResourceManager {
 				if (o != null) {
 					string value = o.ToString();
 					foreach (string strPath in value.Split(';')) {
-						paths.Add(strPath + "\\" + a_strXMLFile);
+						paths.Add(Path.Combine(strPath, a_strXMLFile));
 					}
 				}				
 				softwareKey.Close();
@@ -84,15 +85,14 @@ namespace IXRIRIO.ResourceManager {
 				for (int i = 0; i < Math.Min(3, st.FrameCount); i++) {
 					if (st.GetFrame(i).GetMethod().DeclaringType != null) {
 						Assembly a = st.GetFrame(i).GetMethod().DeclaringType.Assembly;
-						String t = a.CodeBase;
-						t = t.Replace('/', '\\');
-						path = t.Substring(8, t.LastIndexOf('\\') - 8);
+						String t = new Uri(a.CodeBase).LocalPath;
+						path = Path.GetDirectoryName(t);
 						addPath(paths, path, filenameWithoutPath);
 					}
 				}
 				// try from the current process
 				String s = System.Diagnostics.Process.GetCurrentProcess().MainModule.FileName;
-				addPath(paths, s.Substring(0, s.LastIndexOf("\\")), filenameWithoutPath);
+				addPath(paths, Path.GetDirectoryName(s), filenameWithoutPath);
 			}
 
 			// try all pathes and files
@@ -143,16 +143,16 @@ namespace IXRIRIO.ResourceManager {
 		}
 
 		private void addPath(StringCollection a_Paths, String a_strPath, String a_strFilename) {
-			a_Paths.Add(a_strPath + "\\" + a_strFilename);
-			a_Paths.Add(a_strPath + "\\Languages\\" + a_strFilename);
+			a_Paths.Add(Path.Combine(a_strPath, a_strFilename));
+			a_Paths.Add(Path.Combine(a_strPath, "Languages", a_strFilename));
 			for (int i = 0; i < 5; i++) {
-				int pos1 = a_strPath.LastIndexOf("\\");
+				int pos1 = a_strPath.LastIndexOf(Path.DirectorySeparatorChar);
 				if (pos1 < 0) {
 					break;
 				}
 				a_strPath = a_strPath.Substring(0, pos1);
-				a_Paths.Add(a_strPath + "\\" + a_strFilename);
-				a_Paths.Add(a_strPath + "\\Languages\\" + a_strFilename);
+				a_Paths.Add(Path.Combine(a_strPath, a_strFilename));
+				a_Paths.Add(Path.Combine(a_strPath, "Languages", a_strFilename));
 			}
 		}
 

@@ -47,9 +47,30 @@ namespace IXRIRIO.DTMCommonTools
         private string m_strFormatString;
         private string m_strValueText;
 
+        /// <summary>
+        /// Text, markers and value text start empty, markers in the text colour.
+        /// </summary>
+        public CBarGraph()
+        {
+            m_Font = new Font("Arial", 8.0f, FontStyle.Regular);
+            m_TextBrush = new SolidBrush(SystemColors.ControlText);
+            m_MarkerColor = SystemColors.ControlText;
+            m_fMarkers = new double[0];
+            m_strText = m_strShortText = m_strUnit = m_strFormatString = m_strValueText = "";
+        }
+
+        /// <summary>
+        /// Setting the size lays out the bar: the name and short name on the left, the unit on the
+        /// right, the tick labels and ticks in the upper half and the bar below them.
+        /// </summary>
         public Size Size
         {
             get { return m_Size; }
+            set
+            {
+                m_Size = value;
+                m_graphRect = new Rectangle(value.Width / 5, value.Height * 9 / 16, value.Width - value.Width / 5 - value.Width / 8, value.Height / 4);
+            }
         }
 
         public string name

@@ -87,7 +87,7 @@ namespace IXRIRIO.DTMCommonTools
                 // the project folder above it.
                 if (strPath.ToLower().EndsWith("bin\\debug"))
                     strPath = strPath.Substring(0, strPath.Length - ("\\bin\\debug").Length);
-                strPath = strPath + "\\resources\\";
+                strPath = System.IO.Path.Combine(strPath, "resources") + System.IO.Path.DirectorySeparatorChar;
                 return strPath;
             }
             else

@@ -229,11 +229,11 @@ namespace IXRIRIO.DTMCommonTools
                 {
                     return null;
                 }
-                double dValue = a_data[6].DoubleValue / k;
+                double dValue = a_data[1].DoubleValue / k;
                 for (int i = (0); i < nCount; i++)
                 {
-                    double iCond = a_data[7 + i * 3].DoubleValue;
-                    string strValue = a_data[8 + i * 3].Value;
+                    double iCond = a_data[6 + i * 3].DoubleValue;
+                    string strValue = a_data[7 + i * 3].Value;
                     if (strTextValue == strValue)
                     {
                         dValue = iCond;

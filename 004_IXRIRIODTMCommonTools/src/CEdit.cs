@@ -101,7 +101,7 @@ namespace IXRIRIO.DTMCommonTools
 
         public static bool PostEditAlarmSet(MIDETRA.DTM.PrivateFunctions.IFunctionArgument[] a_data, MIDETRA.DTM.PrivateFunctions.IAppEnvironment a_applicationInfo)
         {
-            bool bChanged = (Math.Abs(a_data[0].DoubleValue - a_data[1].DoubleValue) < 1e-10);
+            bool bChanged = (Math.Abs(a_data[0].DoubleValue - a_data[1].DoubleValue) >= 1e-10);
             // 2 = highlight red
             if (bChanged)
                 a_data[0].ParameterFlags |= TParameterFlags.highlight;

@@ -55,7 +55,7 @@ namespace IXRIRIO.DTMCommonTools
 			this.m_ctrlGrid.BackColor1 = System.Drawing.SystemColors.Window;
 			this.m_ctrlGrid.BackColor2 = System.Drawing.SystemColors.Window;
 			this.m_ctrlGrid.columnWidths = new int[0];
-			this.m_ctrlGrid.copyLine = CMyGridControl.TNewLineCopyMode.NO_COPY;
+			this.m_ctrlGrid.copyLine = CMyGridControl.TNewLineCopyMode.none;
 			this.m_ctrlGrid.dataTable = null;
 			this.m_ctrlGrid.DefaultColumnWidth = 60;
 			this.m_ctrlGrid.keepSelection = false;

@@ -140,6 +140,26 @@ namespace IXRIRIO.DTMCommonTools
             m_paramsFlags = a_parametersFlags;
         }
 
+        /// <summary>
+        /// Reads the arguments of SendCommandList: 0 warning title, 1 warning message (empty: no
+        /// warning), 2 command count, then per command its type ("r", "w" or "x"), command id,
+        /// progress bar text and value; then the flag change count, then per change the index of
+        /// the argument whose flags change and the ";" list of flag tokens (e.g. "F_STATE_WRITE+").
+        /// Example: title, message, 1, "w", "P1", "", "5", 1, 8, "F_STATE_LOCKED+" writes 5 to P1
+        /// and locks argument 8.
+        /// </summary>
+        internal static CSendCommandListArguments parse(MIDETRA.DTM.PrivateFunctions.IFunctionArgument[] a_args)
+        {
+            int nPos = 2;
+            SCLCommandData[] commands = new SCLCommandData[a_args[nPos++].IntValue];
+            for (int i = 0; i < commands.Length; i++, nPos += 4)
+                commands[i] = new SCLCommandData(a_args[nPos].Value, a_args[nPos + 1].Value, a_args[nPos + 2].Value, a_args[nPos + 3].Value);
+            SCLParameterFlagsData[] flags = new SCLParameterFlagsData[a_args[nPos++].IntValue];
+            for (int i = 0; i < flags.Length; i++, nPos += 2)
+                flags[i] = new SCLParameterFlagsData(a_args[a_args[nPos].IntValue], a_args[nPos + 1].Value);
+            return new CSendCommandListArguments(a_args[0].Value, a_args[1].Value, commands, flags);
+        }
+
         private string m_strWarningDialogTitle = string.Empty;
         private string m_strWarningDialogMessage = string.Empty;
         private SCLCommandData[] m_commandsData = null;

@@ -174,7 +174,8 @@ namespace IXRIRIO.DTMCommonTools
             // The device context is taken only to read the colour depth and is released before any
             // GDI+ drawing, since the Graphics cannot draw while the HDC is held.
             IntPtr hDC = a_graphics.GetHdc();
-            int nBitsPerPixel = GetDeviceCaps(hDC, BITSPIXEL);
+            // gdi32 exists only on Windows; elsewhere the screen's colour depth stands in.
+            int nBitsPerPixel = Environment.OSVersion.Platform == PlatformID.Unix ? System.Windows.Forms.Screen.PrimaryScreen.BitsPerPixel : GetDeviceCaps(hDC, BITSPIXEL);
             bool bIsBonchrome = nBitsPerPixel == 1;
             a_graphics.ReleaseHdc(hDC);
             Brush backBrush = new SolidBrush(SystemColors.Control);

@@ -8,6 +8,8 @@ using System.Windows.Forms;
 using MIDETRA.DTM.PrivateFunctions;
 using IXRIRIO.DTMCommonTools;
 using IXRIRIO.IGfTV;
+using CGraphPoint = IXRIRIO.IGfTV.CGraphPoint;
+using CBarGraph = IXRIRIO.IGfTV.CBarGraph;
 
 namespace IXRIRIO.DTM3730_X
 {

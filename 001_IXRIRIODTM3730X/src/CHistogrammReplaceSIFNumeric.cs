@@ -2,6 +2,8 @@ using System;
 using System.Windows.Forms;
 using MIDETRA.DTM.PrivateFunctions;
 using IXRIRIO.IGfTV;
+using CGraphPoint = IXRIRIO.IGfTV.CGraphPoint;
+using CBarGraph = IXRIRIO.IGfTV.CBarGraph;
 using IXRIRIO.DTMCommonTools;
 
 namespace IXRIRIO.DTM3730_X

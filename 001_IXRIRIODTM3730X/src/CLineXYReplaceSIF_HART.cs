@@ -55,7 +55,7 @@ namespace IXRIRIO.DTM3730_X
 
         protected override void unregisterEvents()
         {
-            m_communication.WriteAsyncEvent -= new CommunicationResultEventHandler(m_communication_WriteAsyncEvent);
+            if (m_communication != null) m_communication.WriteAsyncEvent -= new CommunicationResultEventHandler(m_communication_WriteAsyncEvent);
             base.unregisterEvents();
         }
 

@@ -3,6 +3,7 @@ namespace IXRIRIO.DTM3730_X
     using MIDETRA.DTM.PrivateFunctions;
     using IXRIRIO.DTMCommonTools;
     using IXRIRIO.IGfTV;
+    using CGraphPoint = IXRIRIO.IGfTV.CGraphPoint;
     using System;
     using System.Collections;
     using System.Drawing;

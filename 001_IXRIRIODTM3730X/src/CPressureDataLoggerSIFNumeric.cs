@@ -2,6 +2,7 @@ using System;
 using System.Windows.Forms;
 using MIDETRA.DTM.PrivateFunctions;
 using IXRIRIO.IGfTV;
+using CGraphPoint = IXRIRIO.IGfTV.CGraphPoint;
 using IXRIRIO.DTMCommonTools;
 
 namespace IXRIRIO.DTM3730_X

@@ -195,6 +195,7 @@ namespace IXRIRIO.DTM3730_X
           a_args[12].ParameterFlags &= ~TParameterFlags.Disabled; 
       }                
 
+      a_args[1].DoubleValue = fValue;
       return true;
     }
   }

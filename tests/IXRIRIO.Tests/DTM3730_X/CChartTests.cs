@@ -94,13 +94,18 @@ namespace IXRIRIO.Tests.DTM3730_X
         }
 
         [Fact]
-        public void LineXYReplaceSIFHARTWithoutCommunicationStaysOffline()
+        public void LineXYReplaceSIFHARTTakesAnAnswerAfterTheCommunicationWentAway()
         {
-            object[] hard = { 0 };
-            IExternGUIControl gui = CLineXYReplaceSIF_HART.LineXYReplaceSIF_HART(CArg.of(hard.Concat(s_xyLayout).Concat(s_xyGraph).Concat(s_xyRead).ToArray()), m_env);
-            CIGfTVControl chart = show(gui, false);
+            fillXY();
+            m_comm.Hold = true;
+            m_env.Communication = m_comm;
+            CArg[] args = CArg.of(new object[] { 1, "CurveSelect", "3" }.Concat(s_xyLayout).Concat(s_xyGraph).Concat(s_xyRead).ToArray());
+            IExternGUIControl gui = CLineXYReplaceSIF_HART.LineXYReplaceSIF_HART(args, m_env);
+            CIGfTVControl chart = show(gui, true);
+            gui.UpdateDataToExternalControl(args, new CEnv { SystemTag = m_env.SystemTag });
+            m_comm.Answer();
+            Assert.Equal(5, chart.layoutManager.graphs[0].points.Count);
             Assert.False(chart.Controls.Find("m_ctrlReadButton", true)[0].Enabled);
-            Assert.True(gui.Close());
         }
 
         // title, value table, x axis, three classes, y axis, comment, legend, grid colour, grid x/y, bar graph

@@ -5,11 +5,13 @@ using MIDETRA.DTM.PrivateFunctions;
 namespace IXRIRIO.Tests.DTM3730_X
 {
     /// <summary>Test double for the device connection: answers each item of a group read from its table
-    /// (an unknown item fails the read), and takes and confirms written items.</summary>
+    /// (an unknown item fails the read; with Hold set, only when Answer is called), and takes and confirms written items.</summary>
     internal class CDeviceComm : ICommunication
     {
         public Dictionary<string, double> Device = new Dictionary<string, double>();
         public List<string> Log = new List<string>();
+        public bool Hold;
+        private string[] m_strHeld;
         public event ReadResultEventHandler ReadAsyncEvent;
         public event CommunicationResultEventHandler WriteAsyncEvent;
         public event CommunicationResultEventHandler ErrorAsyncEvent;
@@ -27,6 +29,11 @@ namespace IXRIRIO.Tests.DTM3730_X
         public void readAsyncGroup(string[] a_strItems)
         {
             Log.Add("read " + a_strItems.Length);
+            if (Hold)
+            {
+                m_strHeld = a_strItems;
+                return;
+            }
             foreach (string strItem in a_strItems)
             {
                 if (!Device.ContainsKey(strItem))
@@ -36,6 +43,11 @@ namespace IXRIRIO.Tests.DTM3730_X
                 }
                 ReadAsyncEvent(new CResult { Item = strItem, DoubleValue = Device[strItem] });
             }
+        }
+        public void Answer()
+        {
+            Hold = false;
+            readAsyncGroup(m_strHeld);
         }
         public void writeAsyncGroup(string[] a_strItems, string[] a_strValues)
         {

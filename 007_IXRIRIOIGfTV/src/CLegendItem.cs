@@ -23,6 +23,28 @@ namespace IXRIRIO.IGfTV
             set { m_borderStyle = value; }
         }
 
+        /// <summary>
+        /// Places the item as row a_nIndex of a_nCount in the legend rectangle.
+        /// </summary>
+        /// <returns>false if the name does not fit into the width or the rows not into the height</returns>
+        public bool calulateRect(int a_nIndex, int a_nCount, CLayoutManager a_LayoutManager)
+        {
+            RectangleF legendRect = a_LayoutManager.legendRect;
+            float fHeight = a_LayoutManager.currentStringExGDI.getStringHeight("Hq", a_LayoutManager.normalFont, 1e9f)
+                + a_LayoutManager.dist1.Y * 2f;
+            m_rect = new RectangleF(legendRect.Left, legendRect.Top + a_nIndex * (fHeight + a_LayoutManager.dist1.Y)
+                , legendRect.Width, fHeight);
+
+            float fTextWidth = a_LayoutManager.currentStringExGDI.getStringWidth(m_graph.name.Replace('¶', ' ')
+                , a_LayoutManager.normalFont);
+            bool bResult = fTextWidth + a_LayoutManager.dist1.X * 8f <= m_rect.Width;
+            if (a_nCount * (fHeight + a_LayoutManager.dist1.Y) - a_LayoutManager.dist1.Y > legendRect.Height)
+            {
+                bResult = false;
+            }
+            return bResult;
+        }
+
         #region IPaint Members
 
         public void paint(Graphics a_graphics, CLayoutManager a_LayoutManager, bool a_bPreview)

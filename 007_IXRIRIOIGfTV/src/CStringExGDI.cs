@@ -75,7 +75,10 @@ namespace IXRIRIO.IGfTV
             if (a_format.LineAlignment == StringAlignment.Far) fY += a_rect.Height - fHeight;
 
             Region oldClip = m_graphics.Clip;
-            m_graphics.SetClip(a_rect, System.Drawing.Drawing2D.CombineMode.Intersect);
+            // the run's box leaves out the text's padding: the clip leaves it in
+            RectangleF clipRect = a_rect;
+            clipRect.Inflate(-new CStringEx("", 0, 0).getRect(m_graphics, a_Font, 0, 0).X, 0);
+            m_graphics.SetClip(clipRect, System.Drawing.Drawing2D.CombineMode.Intersect);
             Brush brush = new SolidBrush(a_color);
             foreach (CStringEx line in lines)
             {

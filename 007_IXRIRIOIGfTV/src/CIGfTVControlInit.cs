@@ -87,6 +87,8 @@ namespace IXRIRIO.IGfTV
                if(!rows.ContainsKey(point.X))
                {
                   string[] row = new string[m_LayoutManager.graphs.Length + 1];
+                  for(int column = 1; column < row.Length; column++)
+                     row[column] = "";
                   row[0] = m_LayoutManager.XAxe.getPrintNumberString(point.X);
                   rows.Add(point.X, row);
                }

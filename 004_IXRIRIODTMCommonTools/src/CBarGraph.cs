@@ -47,9 +47,30 @@ namespace IXRIRIO.DTMCommonTools
         private string m_strFormatString;
         private string m_strValueText;
 
+        /// <summary>
+        /// Text, markers and value text start empty, markers in the text colour.
+        /// </summary>
+        public CBarGraph()
+        {
+            m_Font = new Font("Arial", 8.0f, FontStyle.Regular);
+            m_TextBrush = new SolidBrush(SystemColors.ControlText);
+            m_MarkerColor = SystemColors.ControlText;
+            m_fMarkers = new double[0];
+            m_strText = m_strShortText = m_strUnit = m_strFormatString = m_strValueText = "";
+        }
+
+        /// <summary>
+        /// Setting the size lays out the bar: the name and short name on the left, the unit on the
+        /// right, the tick labels and ticks in the upper half and the bar below them.
+        /// </summary>
         public Size Size
         {
             get { return m_Size; }
+            set
+            {
+                m_Size = value;
+                m_graphRect = new Rectangle(value.Width / 5, value.Height * 9 / 16, value.Width - value.Width / 5 - value.Width / 8, value.Height / 4);
+            }
         }
 
         public string name
@@ -153,7 +174,8 @@ namespace IXRIRIO.DTMCommonTools
             // The device context is taken only to read the colour depth and is released before any
             // GDI+ drawing, since the Graphics cannot draw while the HDC is held.
             IntPtr hDC = a_graphics.GetHdc();
-            int nBitsPerPixel = GetDeviceCaps(hDC, BITSPIXEL);
+            // gdi32 exists only on Windows; elsewhere the screen's colour depth stands in.
+            int nBitsPerPixel = Environment.OSVersion.Platform == PlatformID.Unix ? System.Windows.Forms.Screen.PrimaryScreen.BitsPerPixel : GetDeviceCaps(hDC, BITSPIXEL);
             bool bIsBonchrome = nBitsPerPixel == 1;
             a_graphics.ReleaseHdc(hDC);
             Brush backBrush = new SolidBrush(SystemColors.Control);

@@ -117,6 +117,9 @@ namespace IXRIRIO.Tests.DeviceDTM
         public void SetParametersRunsTheValidationRules()
         {
             CDeviceDtm dtm = Start(new Dtm003());
+            Assert.True(Set(dtm, "/TB/TRAVEL_LIMIT_HI", "150"));
+            Assert.Equal("125", Parameter(dtm, "/TB/TRAVEL_LIMIT_HI").Value);
+            Assert.Equal(TParameterFlags.ReadOnly | TParameterFlags.Disabled, Parameter(dtm, "/TB/TRAVEL_LIMIT_HI").Flags);
             Assert.True(Set(dtm, "/TB/CONFIG_PRIORITY", "3"));
             Assert.Equal(TParameterFlags.ReadOnly, Parameter(dtm, "/TB/LIMIT_CURVE_LO").Flags);
             Assert.True(Set(dtm, "/TB/CHARACT_TYPE", "3"));

@@ -24,6 +24,17 @@ namespace MIDETRA.DTM.DeviceDTM.Business
 
         protected abstract CDtmDataModel CreateDataModel(CRTContext aRtContext);
 
+        /// <summary>The driver's events for its open GUI controls (CDtmActiveXInterface).</summary>
+        public event Action<RTDtmEventType, object> GuiEvent;
+
+        public override void DtmEvent(RTDtmEventType aEvent, object aEventParameter = null)
+        {
+            base.DtmEvent(aEvent, aEventParameter);
+            Action<RTDtmEventType, object> handler = GuiEvent;
+            if (handler != null)
+                handler(aEvent, aEventParameter);
+        }
+
         /// <summary>
         /// Wires what the runtime leaves empty: the driver, the XML form paths, the communication sink and protocol,
         /// the data model and the function manager.

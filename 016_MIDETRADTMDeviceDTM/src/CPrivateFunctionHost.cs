@@ -100,6 +100,12 @@ namespace MIDETRA.DTM.DeviceDTM.Business
                 ParameterFlags = aParameter.Flags;
         }
 
+        /// <summary>The parameter the cell is bound to; null for a constant.</summary>
+        public CDtmParameter Parameter
+        {
+            get { return m_Parameter; }
+        }
+
         public string Value { get; set; }
 
         public int IntValue

@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
 using System.Runtime.InteropServices;
+using System.Windows.Forms;
 using System.Xml;
 using Jigfdt.COMInterop;
 using Jigfdt.Fdt100;
@@ -107,6 +108,35 @@ namespace FdtFrame
             return dtm.Config(UserInformation(aUserLevel)) && dtm.SetLanguage(1033);
         }
 
+        /// <summary>The window with the driver's control for a function, while it is open.</summary>
+        public Form GuiWindow;
+
+        /// <summary>
+        /// The frame's part of opening a driver GUI: the control made by the ProgId the driver names for the
+        /// function, initialised with the driver and the call, in a window that releases it when closed (Escape closes it).
+        /// </summary>
+        public Form OpenGui(object aDtm, string aFunctionId)
+        {
+            string call = FunctionCall(aFunctionId);
+            string progId = ((IDtmActiveXInformation)aDtm).GetActiveXProgId(call);
+            Control control = (Control)CreateDtm(progId, Path.GetDirectoryName(new Uri(aDtm.GetType().Assembly.CodeBase).LocalPath));
+            Log("OpenGui(" + progId + ", " + aFunctionId + ") -> " + ((IDtmActiveXControl)control).Init((IDtm)aDtm, call));
+            Form form = new Form();
+            form.Text = progId + " - TAG1";
+            form.Size = new System.Drawing.Size(660, 520);
+            control.Dock = DockStyle.Fill;
+            form.Controls.Add(control);
+            form.KeyPreview = true;
+            form.KeyDown += (sender, e) => { if (e.KeyCode == Keys.Escape) form.Close(); };
+            form.FormClosed += delegate
+            {
+                Log("CloseGui -> " + ((IDtmActiveXControl)control).PrepareToRelease());
+                GuiWindow = null;
+            };
+            GuiWindow = form;
+            return form;
+        }
+
         public static byte[] Save(object aDtm)
         {
             CComStream stream = new CComStream(new byte[0]);
@@ -157,6 +187,13 @@ namespace FdtFrame
 
         // IFdtActiveX
         public bool OpenActiveXControlRequest(string systemTag, string functionCall) { Log("OpenActiveXControlRequest(" + systemTag + ")"); return true; }
-        public bool CloseActiveXControlRequest(string invokeId) { Log("CloseActiveXControlRequest(" + invokeId + ")"); return true; }
+        public bool CloseActiveXControlRequest(string invokeId)
+        {
+            Log("CloseActiveXControlRequest(" + invokeId + ")");
+            if (GuiWindow == null)
+                return false;
+            GuiWindow.BeginInvoke(new MethodInvoker(GuiWindow.Close));
+            return true;
+        }
     }
 }

@@ -2,6 +2,7 @@
 // that ProgId and makes the calls given, printing each result and each frame event.
 using System;
 using System.IO;
+using System.Windows.Forms;
 using Jigfdt.Fdt100;
 using Microsoft.Win32;
 
@@ -14,7 +15,7 @@ namespace FdtFrame
         {
             if (args.Length == 0)
             {
-                Console.WriteLine("usage: FdtFrame.exe <ProgId> [--user <level>] [info | functions | get <path> | set <path> <xml-file> | doc | invoke <functionId> | register | unregister | save <file> | load <file> | release] ...");
+                Console.WriteLine("usage: FdtFrame.exe <ProgId> [--user <level>] [info | functions | get <path> | set <path> <xml-file> | doc | invoke <functionId> | gui [functionId] | register | unregister | save <file> | load <file> | release] ...");
                 return 2;
             }
             string folder = AppDomain.CurrentDomain.BaseDirectory;
@@ -51,6 +52,10 @@ namespace FdtFrame
                         break;
                     case "invoke":
                         Console.WriteLine("invoke: " + ((IDtm)dtm).InvokeFunctionRequest(Guid.NewGuid().ToString(), CFrame.FunctionCall(args[++i])));
+                        break;
+                    case "gui":
+                        int id;
+                        Application.Run(frame.OpenGui(dtm, i + 1 < args.Length && int.TryParse(args[i + 1], out id) ? args[++i] : "1"));
                         break;
                     case "save":
                         frame.SaveFile = args[++i];

@@ -1,5 +1,5 @@
 // Stand-in for the FDT 1.x standard's COM interface definitions (namespace Jigfdt.Fdt100), which an FDT frame
-// application supplies and which can't be had here. Only the members the runtime (008) calls or implements.
+// application supplies and which can't be had here. Only the members the runtime (008) and the driver GUI (016) call or implement.
 
 namespace Jigfdt.Fdt100
 {
@@ -27,6 +27,12 @@ namespace Jigfdt.Fdt100
     {
         string GetActiveXGuid(string functionCall);
         string GetActiveXProgId(string functionCall);
+    }
+
+    public interface IDtmActiveXControl
+    {
+        bool Init(IDtm dtm, string functionCall);
+        bool PrepareToRelease();
     }
 
     public interface IDtmDocumentation { string GetDocumentation(string functionCall); }

@@ -14,7 +14,7 @@ namespace MIDETRA.DTM.DeviceDTM.Presentation
     /// <summary>
     /// The driver's user interface that the frame opens for a function (see CDtmFunctionMan.GetActiveXControl):
     /// the parameters (name, value, unit) with an editor, Read and Write buttons, and on further tabs the extern
-    /// controls the description names for the function ("gui" functions with its functionId).
+    /// controls the description names ("gui" functions without a functionId, or with the function's).
     /// </summary>
     public class CDtmActiveXInterface : UserControl, IDtmActiveXControl
     {
@@ -91,7 +91,7 @@ namespace MIDETRA.DTM.DeviceDTM.Presentation
             m_Dtm.GuiEvent += OnDtmEvent;
             foreach (CPrivateFunction function in m_Model.Functions)
             {
-                if (function.Kind != "gui" || function.FunctionId != call.FunctionId.ToString(CultureInfo.InvariantCulture))
+                if (function.Kind != "gui" || function.FunctionId.Length > 0 && function.FunctionId != call.FunctionId.ToString(CultureInfo.InvariantCulture))
                     continue;
                 CExternControl extern_ = new CExternControl();
                 extern_.Function = function;
@@ -99,12 +99,12 @@ namespace MIDETRA.DTM.DeviceDTM.Presentation
                 if (extern_.Control == null)
                     continue;
                 extern_.Control.updateDataEvent += delegate { ExternControlChanged(extern_); };
-                TabPage page = new TabPage(function.Method.Substring(function.Method.LastIndexOf('.') + 1));
+                CDtmParameter parameter = m_Model.GetParameter(function.Parameter);
+                TabPage page = new TabPage(function.Label.Length > 0 ? function.Label : parameter != null ? parameter.Label : function.Method);
                 extern_.Control.ExternControl.Dock = DockStyle.Fill;
                 page.Controls.Add(extern_.Control.ExternControl);
                 m_Tabs.TabPages.Add(page);
                 m_ExternControls.Add(extern_);
-                m_Tabs.SelectedTab = page;
             }
             UpdateView();
             return true;
@@ -132,7 +132,7 @@ namespace MIDETRA.DTM.DeviceDTM.Presentation
         /// </summary>
         private void OnDtmEvent(RTDtmEventType aEvent, object aParameter)
         {
-            if (aEvent == RTDtmEventType.GuiCloseAll)
+            if (aEvent == RTDtmEventType.GuiCloseAll && m_Dtm != null)
             {
                 m_Dtm.RTContext.FDTContainer.AppClosedTasks.AddTask(m_InvokeId);
                 m_Dtm.RTContext.FDTContainer.CloseActiveXControlRequest(m_InvokeId);

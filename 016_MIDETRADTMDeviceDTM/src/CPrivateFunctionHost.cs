@@ -39,6 +39,8 @@ namespace MIDETRA.DTM.DeviceDTM.Business
         public string Parameter { get { return m_Description.GetAttribute("parameter"); } }
         /// <summary>"min" or "max" for a limit.</summary>
         public string Bound { get { return m_Description.GetAttribute("bound"); } }
+        /// <summary>The title of an extern control.</summary>
+        public string Label { get { return m_Description.GetAttribute("label"); } }
         /// <summary>The FDT function id of an invokable function or extern control.</summary>
         public string FunctionId { get { return m_Description.GetAttribute("functionId"); } }
 

@@ -1,0 +1,91 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Reflection;
+using System.Windows.Forms;
+using FdtFrame;
+using Jigfdt.Fdt100;
+using MIDETRA.DTM.DeviceDTM.Business;
+using Xunit;
+using Dtm002 = IXRIRIO.CDTM3738_50.CDTM3738_50;
+using Dtm003 = IXRIRIO.CDTM373x_5_rev3.CDTM373x_5_rev3;
+
+namespace IXRIRIO.Tests.DeviceDTM
+{
+    [Collection("WinForms")]
+    public class DtmGuiTests
+    {
+        private readonly CFrame m_Frame = new CFrame(null);
+
+        /// <summary>The driver started by the frame, its GUI for the function opened in the frame's window.</summary>
+        private Form Open(CDeviceDtm aDtm, string aFunctionId = "1")
+        {
+            Assert.True(m_Frame.Start(aDtm, "TAG1", "planningEngineer"));
+            Form form = m_Frame.OpenGui(aDtm, aFunctionId);
+            Assert.Contains("OpenGui(", m_Frame.Events.Find(e => e.EndsWith("-> True")));
+            form.Show();
+            Application.DoEvents();
+            return form;
+        }
+
+        private static T Find<T>(Control aParent, string aName) where T : Control
+        {
+            return (T)aParent.Controls.Find(aName, true)[0];
+        }
+
+        private static ListViewItem Row(Form aForm, string aLabel)
+        {
+            foreach (ListViewItem item in Find<ListView>(aForm, "parameters").Items)
+                if (item.Text == aLabel)
+                    return item;
+            return null;
+        }
+
+        /// <summary>Selects the parameter's row, types the text into the editor and presses Enter.</summary>
+        private static void Edit(Form aForm, string aLabel, string aText)
+        {
+            Row(aForm, aLabel).Selected = true;
+            TextBox editor = Find<TextBox>(aForm, "editor");
+            editor.Text = aText;
+            typeof(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(editor, new object[] { new KeyEventArgs(Keys.Enter) });
+        }
+
+        [Fact]
+        public void ReadAndWriteButtonsUploadAndDownload()
+        {
+            CDeviceDtm dtm = new Dtm002();
+            Form form = Open(dtm);
+            string description = Path.Combine(Path.Combine(dtm.InstallationPath, "CDTM3738_50"), "Device.xml");
+            CFdtChannel channel = new CFdtChannel(new CFFDevice(description, new Dictionary<string, string> { { "DEADBAND", "2" } }));
+            Assert.True(((IDtm)dtm).SetCommunication(channel));
+            int from = m_Frame.Events.Count;
+            Find<Button>(form, "read").PerformClick();
+            Assert.True(m_Frame.WaitFor("OnOnlineStateChanged(False)", from) && m_Frame.Events.Contains("OnUploadFinished(True)"));
+            Application.DoEvents();
+            Assert.Equal("2", Row(form, "Dead band").SubItems[1].Text);
+            Edit(form, "Dead band", "3.5");
+            from = m_Frame.Events.Count;
+            Find<Button>(form, "write").PerformClick();
+            Assert.True(m_Frame.WaitFor("OnOnlineStateChanged(False)", from) && m_Frame.Events.Contains("OnDownloadFinished(True)"));
+            byte[] stored = (byte[])channel.Device.Store[2031].Clone();
+            Array.Reverse(stored);
+            Assert.Equal(3.5f, BitConverter.ToSingle(stored, 0));
+            form.Close();
+        }
+
+        [Fact]
+        public void ReleaseClosesTheGuiThroughTheFrame()
+        {
+            CDeviceDtm dtm = new Dtm003();
+            Form form = Open(dtm);
+            Assert.True(((IDtm)dtm).PrepareToRelease());
+            Assert.True(m_Frame.WaitFor("OnPreparedToRelease", 0));
+            List<string> events = m_Frame.Events;
+            int request = events.FindIndex(e => e.StartsWith("CloseActiveXControlRequest("));
+            int closed = events.FindIndex(e => e.StartsWith("OnApplicationClosed("));
+            Assert.True(request >= 0 && request < closed && closed < events.FindIndex(e => e.StartsWith("OnPreparedToRelease")));
+            Assert.Null(m_Frame.GuiWindow);
+            Assert.True(form.IsDisposed || !form.Visible);
+        }
+    }
+}

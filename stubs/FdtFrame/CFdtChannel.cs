@@ -21,7 +21,7 @@ namespace FdtFrame
         /// <summary>
         /// The positioner's objects as its driver's device description lists them (block index + index, default
         /// value by data type), then the values given (description id -> value), the histogram items at 3000-3009
-        /// and the pressure data logger items at 3100-3109.
+        /// and the pressure data logger's series at 3100-3599 (time, x, w, e, pressure; 100 samples each).
         /// </summary>
         public CFFDevice(string aDescriptionFile, IDictionary<string, string> aValues)
         {
@@ -35,9 +35,14 @@ namespace FdtFrame
                 Store[index] = Encode(parameter.GetAttribute("type"), value, parameter.GetAttribute("length"));
             }
             for (int i = 0; i < 10; i++)
-            {
                 Store[3000 + i] = Encode("Float", (10 * i + 5).ToString(CultureInfo.InvariantCulture), "");
-                Store[3100 + i] = Encode("Float", (2.5 + i / 10.0).ToString(CultureInfo.InvariantCulture), "");
+            // 100 samples of the logger's ring buffer (oldest at 70): time (0.1 s), x, w, e (%), output pressure (mbar)
+            for (int i = 0; i < 100; i++)
+            {
+                double x = 50 + 40 * Math.Sin(i / 8.0);
+                double[] sample = { 500 + (i + 30) % 100, x, 50, 50 - x, 1500 + 15 * x };
+                for (int j = 0; j < sample.Length; j++)
+                    Store[3100 + 100 * j + i] = Encode("Float", sample[j].ToString(CultureInfo.InvariantCulture), "");
             }
         }
 

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Drawing;
 using System.IO;
 using System.Reflection;
 using System.Windows.Forms;
@@ -48,6 +49,40 @@ namespace IXRIRIO.Tests.DeviceDTM
             TextBox editor = Find<TextBox>(aForm, "editor");
             editor.Text = aText;
             typeof(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(editor, new object[] { new KeyEventArgs(Keys.Enter) });
+        }
+
+        [Fact]
+        public void EditRunsTheRulesAndTheViewShowsTheirResult()
+        {
+            Form form = Open(new Dtm002());
+            Edit(form, "Travel factor", "2");
+            Assert.Equal("30", Row(form, "Travel").SubItems[1].Text);
+            Edit(form, "Servo mode (0 = off)", "0");
+            Assert.Equal(SystemColors.GrayText, Row(form, "Dead band").ForeColor);
+            Row(form, "Dead band").Selected = true;
+            Assert.True(Find<TextBox>(form, "editor").ReadOnly);
+            form.Close();
+        }
+
+        [Fact]
+        public void RuleFlagsShowHiddenParametersReadOnly()
+        {
+            Form form = Open(new Dtm003());
+            Assert.Null(Row(form, "Limit curve low"));
+            Edit(form, "Configuration priority", "3");
+            Row(form, "Limit curve low").Selected = true;
+            Assert.True(Find<TextBox>(form, "editor").ReadOnly);
+            form.Close();
+        }
+
+        [Fact]
+        public void InvalidEntryIsRefusedWithTheRuntimesMessage()
+        {
+            Form form = Open(new Dtm002());
+            Edit(form, "Dead band", "");
+            Assert.Contains(m_Frame.Events, e => e.StartsWith("UserDialog(") && e.Contains("Invalid data format."));
+            Assert.Equal("0.5", Row(form, "Dead band").SubItems[1].Text);
+            form.Close();
         }
 
         [Fact]

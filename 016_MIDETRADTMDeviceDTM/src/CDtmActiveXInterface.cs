@@ -55,6 +55,7 @@ namespace MIDETRA.DTM.DeviceDTM.Presentation
             page.Controls.Add(m_Parameters);
             page.Controls.Add(m_Editor);
             m_Tabs.TabPages.Add(page);
+            m_Tabs.Name = "tabs";
             m_Tabs.Dock = DockStyle.Fill;
             m_Read.Name = "read";
             m_Read.Text = "Read";
@@ -160,10 +161,15 @@ namespace MIDETRA.DTM.DeviceDTM.Presentation
                     foreach (CExternControl extern_ in m_ExternControls)
                         extern_.Control.Locked = aEvent == RTDtmEventType.GuiLock;
                     break;
+                case RTDtmEventType.FdtStateChanged:
+                    // the extern controls hear of the channel coming or going through their environment
+                    foreach (CExternControl extern_ in m_ExternControls)
+                        extern_.Values = null;
+                    UpdateView();
+                    break;
                 case RTDtmEventType.GuiUpdateAll:
                 case RTDtmEventType.FdtUploadEnded:
                 case RTDtmEventType.FdtDownloadEnded:
-                case RTDtmEventType.FdtStateChanged:
                     UpdateView();
                     break;
             }

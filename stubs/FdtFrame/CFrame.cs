@@ -123,7 +123,7 @@ namespace FdtFrame
             Log("OpenGui(" + progId + ", " + aFunctionId + ") -> " + ((IDtmActiveXControl)control).Init((IDtm)aDtm, call));
             Form form = new Form();
             form.Text = progId + " - TAG1";
-            form.Size = new System.Drawing.Size(660, 520);
+            form.Size = new System.Drawing.Size(1000, 720);
             control.Dock = DockStyle.Fill;
             form.Controls.Add(control);
             form.KeyPreview = true;

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using FdtFrame;
@@ -105,6 +106,50 @@ namespace IXRIRIO.Tests.DeviceDTM
             byte[] stored = (byte[])channel.Device.Store[2031].Clone();
             Array.Reverse(stored);
             Assert.Equal(3.5f, BitConverter.ToSingle(stored, 0));
+            form.Close();
+        }
+
+        private static TabPage Tab(Form aForm, string aTitle)
+        {
+            TabControl tabs = Find<TabControl>(aForm, "tabs");
+            tabs.SelectedTab = tabs.TabPages.Cast<TabPage>().First(page => page.Text == aTitle);
+            Application.DoEvents();
+            return tabs.SelectedTab;
+        }
+
+        [Theory]
+        [InlineData(typeof(Dtm002), "Parameters|Feature selection|Partial stroke test interval")]
+        [InlineData(typeof(Dtm003), "Parameters|Travel histogram|Pressure data logger|Characteristic|Characteristic in the device|Characteristic editor")]
+        public void TheDescriptionsExternControlsOpenOnTabs(Type aDriver, string aTitles)
+        {
+            Form form = Open((CDeviceDtm)Activator.CreateInstance(aDriver));
+            Assert.Equal(aTitles, string.Join("|", Find<TabControl>(form, "tabs").TabPages.Cast<TabPage>().Select(page => page.Text)));
+            Assert.DoesNotContain(m_Frame.Events, e => e.StartsWith("OnErrorMessage"));
+            form.Close();
+        }
+
+        [Fact]
+        public void ExternEditorAndParameterViewFollowEachOther()
+        {
+            Form form = Open(new Dtm002());
+            TabPage page = Tab(form, "Feature selection");
+            typeof(Control).GetMethod("OnClick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(page.Controls.Find("2", true)[0], new object[] { EventArgs.Empty });
+            Assert.Equal("6", Row(form, "Feature selection").SubItems[1].Text);
+            Edit(form, "Feature selection", "4");
+            Assert.False(((CheckBox)page.Controls.Find("1", true)[0]).Checked);
+            form.Close();
+        }
+
+        [Fact]
+        public void LanguageSwitchReachesTheExternControls()
+        {
+            CDeviceDtm dtm = new Dtm002();
+            Form form = Open(dtm);
+            Control hours = Tab(form, "Partial stroke test interval").Controls.Find("m_ctrlHoursLabel", true)[0];
+            Assert.True(((IDtm)dtm).SetLanguage(1031));
+            Application.DoEvents();
+            Assert.Equal("Stunden", hours.Text);
+            Assert.True(((IDtm)dtm).SetLanguage(1033));
             form.Close();
         }
 

@@ -6,6 +6,7 @@ using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using FdtFrame;
+using IXRIRIO.IGfTV;
 using Jigfdt.Fdt100;
 using MIDETRA.DTM.DeviceDTM.Business;
 using Xunit;
@@ -125,6 +126,25 @@ namespace IXRIRIO.Tests.DeviceDTM
             Form form = Open((CDeviceDtm)Activator.CreateInstance(aDriver));
             Assert.Equal(aTitles, string.Join("|", Find<TabControl>(form, "tabs").TabPages.Cast<TabPage>().Select(page => page.Text)));
             Assert.DoesNotContain(m_Frame.Events, e => e.StartsWith("OnErrorMessage"));
+            form.Close();
+        }
+
+        [Theory]
+        [InlineData("Travel histogram", 0, 0, 5)]
+        [InlineData("Pressure data logger", 1, 99, 50)]
+        [InlineData("Characteristic in the device", 0, 5, 42)]
+        public void ChartsReadFromTheDevice(string aTitle, int aGraph, int aPoint, double aY)
+        {
+            CDeviceDtm dtm = new Dtm003();
+            Form form = Open(dtm);
+            string description = Path.Combine(Path.Combine(dtm.InstallationPath, "CDTM373x_5_rev3"), "Device.xml");
+            Assert.True(((IDtm)dtm).SetCommunication(new CFdtChannel(new CFFDevice(description, new Dictionary<string, string> { { "CHAR_Y5", "42" } }))));
+            CIGfTVControl chart = (CIGfTVControl)Tab(form, aTitle).Controls[0].Controls[0];
+            ((Button)chart.Controls.Find("m_ctrlReadButton", true)[0]).PerformClick();
+            CGraph graph = chart.layoutManager.graphs[aGraph];
+            for (DateTime end = DateTime.Now.AddSeconds(20); graph.points.Count <= aPoint && DateTime.Now < end; Application.DoEvents())
+                System.Threading.Thread.Sleep(5);
+            Assert.Equal(aY, ((CGraphPoint)graph.points[aPoint]).Y, 3);
             form.Close();
         }
 

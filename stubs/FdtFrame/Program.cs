@@ -16,7 +16,7 @@ namespace FdtFrame
         {
             if (args.Length == 0)
             {
-                Console.WriteLine("usage: FdtFrame.exe <ProgId> [--user <level>] [--lack <device index>] [info | functions | get <path> | set <path> <xml-file> | doc | invoke <functionId> | gui [functionId] | register | unregister | save <file> | load <file> | connect | upload [path] | download [path] | cancel | disconnect | release] ...");
+                Console.WriteLine("usage: FdtFrame.exe <ProgId> [--user <level>] [--lack <device index>] [info | functions | get <path> | set <path> <xml-file> | doc | invoke <functionId> | gui [functionId] | language <languageId> | register | unregister | save <file> | load <file> | connect | upload [path] | download [path] | cancel | disconnect | release] ...");
                 return 2;
             }
             string folder = AppDomain.CurrentDomain.BaseDirectory;
@@ -60,6 +60,9 @@ namespace FdtFrame
                     case "gui":
                         int id;
                         Application.Run(frame.OpenGui(dtm, i + 1 < args.Length && int.TryParse(args[i + 1], out id) ? args[++i] : "1"));
+                        break;
+                    case "language":
+                        Console.WriteLine("language: " + ((IDtm)dtm).SetLanguage(int.Parse(args[++i])));
                         break;
                     case "save":
                         frame.SaveFile = args[++i];

@@ -3,6 +3,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Windows.Forms;
 using Jigfdt.Fdt100;
 using Microsoft.Win32;
 
@@ -15,7 +16,7 @@ namespace FdtFrame
         {
             if (args.Length == 0)
             {
-                Console.WriteLine("usage: FdtFrame.exe <ProgId> [--user <level>] [--lack <device index>] [info | functions | get <path> | set <path> <xml-file> | doc | invoke <functionId> | register | unregister | save <file> | load <file> | connect | upload [path] | download [path] | cancel | disconnect | release] ...");
+                Console.WriteLine("usage: FdtFrame.exe <ProgId> [--user <level>] [--lack <device index>] [info | functions | get <path> | set <path> <xml-file> | doc | invoke <functionId> | gui [functionId] | language <languageId> | register | unregister | save <file> | load <file> | connect | upload [path] | download [path] | cancel | disconnect | release] ...");
                 return 2;
             }
             string folder = AppDomain.CurrentDomain.BaseDirectory;
@@ -55,6 +56,13 @@ namespace FdtFrame
                         break;
                     case "invoke":
                         Console.WriteLine("invoke: " + ((IDtm)dtm).InvokeFunctionRequest(Guid.NewGuid().ToString(), CFrame.FunctionCall(args[++i])));
+                        break;
+                    case "gui":
+                        int id;
+                        Application.Run(frame.OpenGui(dtm, i + 1 < args.Length && int.TryParse(args[i + 1], out id) ? args[++i] : "1"));
+                        break;
+                    case "language":
+                        Console.WriteLine("language: " + ((IDtm)dtm).SetLanguage(int.Parse(args[++i])));
                         break;
                     case "save":
                         frame.SaveFile = args[++i];

@@ -46,6 +46,7 @@ namespace SitEngine
 			}
 			Console.WriteLine( "--- install log ---" );
 			Console.Write( CInstallLog.getLogString() );
+			CInstallLog.clearLog();
 			Console.WriteLine( "--- restart needed: " + CMoveFileEx.isRestartPending() );
 			return nResult;
 		}
@@ -72,6 +73,11 @@ namespace SitEngine
 			Console.WriteLine( "system path size: " + a_module.getModuleSystemPathSize( 0 ) );
 
 			a_module.addInstallStepsBeforeInstall();
+			// the record as it was before this run, put back when the install fails
+			string strModuleKey = m_strKeyPath + "\\" + args[3] + "\\" + args[4];
+			bool bProjectRecorded = Registry.LocalMachine.OpenSubKey( m_strKeyPath + "\\" + args[3] ) != null;
+			RegistryKey aOldKey = Registry.LocalMachine.OpenSubKey( strModuleKey );
+			object aOldVersion = aOldKey == null ? null : aOldKey.GetValue( "Version" );
 			RegistryKey aProjectKey = Registry.LocalMachine.CreateSubKey( m_strKeyPath + "\\" + args[3] );
 			aProjectKey.SetValue( "Name", args[3] );
 			RegistryKey aKey = aProjectKey.CreateSubKey( args[4] );
@@ -79,7 +85,27 @@ namespace SitEngine
 			aKey.SetValue( "Version", int.Parse( args[6] ), RegistryValueKind.DWord );
 			aKey.Close();
 			aProjectKey.Close();
-			a_module.addInstallStepsAfterInstall();
+			try
+			{
+				a_module.addInstallStepsAfterInstall();
+			}
+			catch
+			{
+				if( !bProjectRecorded )
+					Registry.LocalMachine.DeleteSubKeyTree( m_strKeyPath + "\\" + args[3], false );
+				else if( aOldKey == null )
+					Registry.LocalMachine.DeleteSubKeyTree( strModuleKey, false );
+				else
+				{
+					aKey = Registry.LocalMachine.CreateSubKey( strModuleKey );
+					if( aOldVersion != null )
+						aKey.SetValue( "Version", aOldVersion, RegistryValueKind.DWord );
+					else
+						aKey.DeleteValue( "Version", false );
+					aKey.Close();
+				}
+				throw;
+			}
 			Console.WriteLine( "installed " + args[3] + " / " + args[4] + " " + args[6] );
 		}
 

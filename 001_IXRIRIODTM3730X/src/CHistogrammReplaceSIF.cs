@@ -133,6 +133,7 @@ namespace IXRIRIO.DTM3730_X
         bool IExternGUIControl.Close()
         {
             this.saveUserSettings();
+            this.unregisterEvents();
             this.Visible = false;
             this.Dispose();
             return true;

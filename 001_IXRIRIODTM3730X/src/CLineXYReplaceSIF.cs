@@ -377,6 +377,12 @@ namespace IXRIRIO.DTM3730_X
             m_communication.readAsyncGroup(makeCommunicationGroup());
         }
 
+        protected override void Dispose(bool a_bDisposing)
+        {
+            if (a_bDisposing) unregisterEvents();
+            base.Dispose(a_bDisposing);
+        }
+
         protected virtual void unregisterEvents()
         {
             if (m_communication == null)

@@ -91,6 +91,7 @@ namespace IXRIRIO.Tests.DTM3730_X
             CIGfTVControl chart = show(CLineXYReplaceSIF_HART.LineXYReplaceSIF_HART(CArg.of(hard.Concat(s_xyLayout).Concat(s_xyGraph).Concat(s_xyRead).ToArray()), m_env), true);
             Assert.Equal(new[] { "write CurveSelect=3", "read 10" }, m_comm.Log);
             Assert.Equal(5, chart.layoutManager.graphs[0].points.Count);
+
         }
 
         [Fact]
@@ -145,6 +146,18 @@ namespace IXRIRIO.Tests.DTM3730_X
             Assert.Contains("abort", m_comm.Log);
             Assert.True(chart.Controls.Find("m_ctrlReadButton", true)[0].Enabled);
             Assert.Empty(chart.layoutManager.graphs[0].points);
+        }
+
+        [Fact]
+        public void ClosedHistogramTakesNoLaterAnswer()
+        {
+            m_comm.Hold = true;
+            m_env.Communication = m_comm;
+            IExternGUIControl gui = CHistogrammReplaceSIF.HistogrammReplaceSIF(CArg.of(histogram("H")), m_env);
+            show(gui, true);
+            gui.Close();
+            m_comm.Answer();
+            Assert.Empty(m_env.Messages);
         }
 
         // texts: title, x, w, e, y, start time, sampling time

@@ -38,10 +38,10 @@ namespace IXRIRIO.Tests.DTM3730_X
             {
                 if (!Device.ContainsKey(strItem))
                 {
-                    ErrorAsyncEvent(new CResult { Item = strItem, ResponseCodeClass = TResponseCodeClass.COMMUNICATION_FAILED, ResponseCodeText = "no answer for " + strItem });
+                    ErrorAsyncEvent?.Invoke(new CResult { Item = strItem, ResponseCodeClass = TResponseCodeClass.COMMUNICATION_FAILED, ResponseCodeText = "no answer for " + strItem });
                     return;
                 }
-                ReadAsyncEvent(new CResult { Item = strItem, DoubleValue = Device[strItem] });
+                ReadAsyncEvent?.Invoke(new CResult { Item = strItem, DoubleValue = Device[strItem] });
             }
         }
         public void Answer()
@@ -55,7 +55,7 @@ namespace IXRIRIO.Tests.DTM3730_X
             {
                 Log.Add("write " + a_strItems[i] + "=" + a_strValues[i]);
                 Device[a_strItems[i]] = double.Parse(a_strValues[i], CultureInfo.InvariantCulture);
-                WriteAsyncEvent(new CResult { Item = a_strItems[i] });
+                WriteAsyncEvent?.Invoke(new CResult { Item = a_strItems[i] });
             }
         }
         public void abortAllAsync() { Log.Add("abort"); }

@@ -50,6 +50,11 @@ namespace IXRIRIO.DTM3730_X
             registerEvents();
             m_ctrlReadButton.Enabled = false;
             m_nWriteCount = 0;
+            if (m_strWriteParameters.Length == 0)
+            {
+                m_communication.readAsyncGroup(makeCommunicationGroup());
+                return;
+            }
             m_communication.writeAsyncGroup(m_strWriteParameters, m_strWriteParameterValues);
         }
 

@@ -92,6 +92,11 @@ namespace IXRIRIO.Tests.DTM3730_X
             Assert.Equal(new[] { "write CurveSelect=3", "read 10" }, m_comm.Log);
             Assert.Equal(5, chart.layoutManager.graphs[0].points.Count);
 
+            // no hard parameters: the curve is read at once
+            m_comm.Log.Clear();
+            chart = show(CLineXYReplaceSIF_HART.LineXYReplaceSIF_HART(CArg.of(new object[] { 0 }.Concat(s_xyLayout).Concat(s_xyGraph).Concat(s_xyRead).ToArray()), m_env), true);
+            Assert.Equal(new[] { "read 10" }, m_comm.Log);
+            Assert.Equal(5, chart.layoutManager.graphs[0].points.Count);
         }
 
         [Fact]

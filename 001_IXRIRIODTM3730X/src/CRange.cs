@@ -160,7 +160,7 @@ namespace IXRIRIO.DTM3730_X
                 currentRange = 100;
             }
 
-            if (a_data[4].IntValue == 1)
+            if (a_data[4].IntValue == 1 && numeralSizeController != 0)
             {
                 currentRange = a_data[3].DoubleValue;
             }//if-block

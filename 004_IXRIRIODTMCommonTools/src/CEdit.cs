@@ -120,9 +120,9 @@ namespace IXRIRIO.DTMCommonTools
         {
             CCommon.logCall(a_data);
             bool bReadPara = true;
-            if (a_data[0].IntValue == a_data[1].IntValue)
+            if (a_data[0].IntValue != a_data[1].IntValue)
             {
-                // if value is not changed, open a message box ( Return false if the user presses cancel = operation abort)
+                // if value is changed, open a message box ( Return false if the user presses cancel = operation abort)
                 bReadPara = (a_appEnv.ShowMessage(a_data[2].Value, a_appEnv.VersionInformationName, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button2) == DialogResult.OK);
             }
             return bReadPara;
@@ -204,7 +204,7 @@ namespace IXRIRIO.DTMCommonTools
                     }
                     else
                     {
-                        nValue = a_data[nPosition - 2].IntValue;
+                        nValue = a_data[nPosition - 1].IntValue;
                     }
 
                     int nConditionCount = a_data[nPosition].IntValue;

@@ -102,8 +102,8 @@ namespace IXRIRIO.Tests.DTMCommonTools
             CEnv env = new CEnv { Answer = DialogResult.Cancel };
             Assert.True(CEdit.modifiedValueMessageBox(CArg.of(1, 2, "Changed\rDetails"), env));
             Assert.Equal("Changed", env.Messages[0]);
-            Assert.True(CEdit.PostEditBeforeWrite(CArg.of(1, 2, "Write?"), env));
-            Assert.False(CEdit.PostEditBeforeWrite(CArg.of(2, 2, "Write?"), env));
+            Assert.False(CEdit.PostEditBeforeWrite(CArg.of(1, 2, "Write?"), env));
+            Assert.True(CEdit.PostEditBeforeWrite(CArg.of(2, 2, "Write?"), env));
 
             CComm comm = new CComm();
             comm.Device["P1"] = "2";
@@ -115,6 +115,8 @@ namespace IXRIRIO.Tests.DTMCommonTools
             Assert.True(CEdit.preActionAbortMessageBox(CArg.of(1, "P1", "r", 1, 1, 3, "Valve moving", ""), env));
             env.Answer = DialogResult.Cancel;
             Assert.False(CEdit.preActionAbortMessageBox(CArg.of(1, "P1", "r", 1, 1, 3, "Valve moving", "Go on?"), env));
+            // a number in the type field is the value itself
+            Assert.False(CEdit.preActionAbortMessageBox(CArg.of(1, "P1", 2, 1, 1, 3, "Valve moving", ""), env));
         }
 
         [Fact]

@@ -154,6 +154,7 @@ namespace IXRIRIO.DTMCommonTools
 			{
 				m_data.Add(new CGraphPoint(a_args[21+i*2].DoubleValue, a_args[22+i*2].DoubleValue));
 			}
+			validGraph = true;
 			updateGridFromPoints();
 		}
 

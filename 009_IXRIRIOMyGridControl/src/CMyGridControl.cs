@@ -1760,6 +1760,7 @@ namespace IXRIRIO.MyGridControl
 			
 			if(e.KeyCode==Keys.ShiftKey) m_nLastShiftRow=m_nLastRow;
 			if(e.KeyCode==Keys.ShiftKey && m_nLastShiftRow<0) m_nLastShiftRow=0;
+			if(m_dataTable==null) return;
 			
 			if(e.KeyCode==Keys.Down)
 			{
@@ -1825,10 +1826,13 @@ namespace IXRIRIO.MyGridControl
 			}
 			if(e.KeyCode==Keys.Space || e.KeyCode==Keys.Enter)
 			{
-				if(SelectedRow<0)
-					showEditBox(0,0);
-				else
-					showEditBox(0,SelectedRow);
+				if(m_nReadOnlyColumns<m_dataTable.getColumnCount() && m_dataTable.getRowCount()>0)
+				{
+					if(SelectedRow<0)
+						showEditBox(m_nReadOnlyColumns,0);
+					else
+						showEditBox(m_nReadOnlyColumns,SelectedRow);
+				}
 			}
 			UpdateScrollBars();
 
@@ -1892,6 +1896,7 @@ namespace IXRIRIO.MyGridControl
 
 			disableTextBox();
 
+			if(nNewColumn<m_nReadOnlyColumns) nNewColumn=m_nReadOnlyColumns;
 			if(nNewColumn<0) nNewColumn=0;
 			if(m_dataTable.getColumnName(nNewColumn).Length==0) return;
 			

@@ -30,9 +30,13 @@ namespace IXRIRIO.ResourceManager {
 				if (m_ISO3HashTable.ContainsKey(cultureInfo.ThreeLetterISOLanguageName.ToLower()) == false) {
 					m_ISO3HashTable.Add(cultureInfo.ThreeLetterISOLanguageName.ToLower(), cultureInfo);
 					m_DisplayNameHashTable.Add(cultureInfo.DisplayName, cultureInfo);
-					m_ShortDisplayNameHashTable.Add(CISOSupport.shortName(cultureInfo.DisplayName), cultureInfo);
+					if (m_ShortDisplayNameHashTable.ContainsKey(CISOSupport.shortName(cultureInfo.DisplayName)) == false) {
+						m_ShortDisplayNameHashTable.Add(CISOSupport.shortName(cultureInfo.DisplayName), cultureInfo);
+					}
 					m_EnglishNameHashTable.Add(cultureInfo.EnglishName, cultureInfo);
-					m_ShortEnglishNameHashTable.Add(CISOSupport.shortName(cultureInfo.EnglishName), cultureInfo);
+					if (m_ShortEnglishNameHashTable.ContainsKey(CISOSupport.shortName(cultureInfo.EnglishName)) == false) {
+						m_ShortEnglishNameHashTable.Add(CISOSupport.shortName(cultureInfo.EnglishName), cultureInfo);
+					}
 					m_NativeNameHashTable.Add(cultureInfo.NativeName, cultureInfo);
 				}
 			}

@@ -392,7 +392,6 @@ namespace IXRIRIO.SIT
 								GetLongPathName( aStrArray[1], aShortPath, 32767 );
 								aPendingDelete.Add( aShortPath.ToString() );
 							}
-							bFound = false;
 						}
 
 					}

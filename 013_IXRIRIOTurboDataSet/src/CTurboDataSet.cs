@@ -801,7 +801,7 @@ namespace IXRIRIO.TurboDataSet
                 int nCodeValue;
                 try
                 {
-                    nCodeValue = Convert.ToInt16(a_strCode.Substring(end + 2, 4), 16);
+                    nCodeValue = Convert.ToUInt16(a_strCode.Substring(end + 2, 4), 16);
                 }
                 catch
                 {

@@ -29,6 +29,15 @@ namespace IXRIRIO.Tests.TurboDataSet
             again.readXml(new StringReader(sw.ToString()));
             Assert.Equal("B & C", again.getTable("Strings").findRow("ID", "b")[1]);
             Assert.Equal("1", again.getTable("Other").getItem(0, 0));
+
+            // a private-use character is written as _xE000_ and read back
+            ds.getTable("Other").addColumn("\uE000");
+            ds.getTable("Other").setItem(1, 0, "2");
+            sw = new StringWriter();
+            ds.saveXml(sw);
+            Assert.Contains("_xE000_", sw.ToString());
+            again.readXml(new StringReader(sw.ToString()));
+            Assert.Equal("2", again.getTable("Other").findRow("\uE000", "2")[1]);
         }
 
         [Fact]

@@ -127,7 +127,7 @@ namespace FdtFrame
             control.Dock = DockStyle.Fill;
             form.Controls.Add(control);
             form.KeyPreview = true;
-            form.KeyDown += (sender, e) => { if (e.KeyCode == Keys.Escape) form.Close(); };
+            form.KeyDown += (sender, e) => { if (e.KeyCode == Keys.Escape) form.BeginInvoke(new Action(form.Close)); };
             form.FormClosed += delegate
             {
                 Log("CloseGui -> " + ((IDtmActiveXControl)control).PrepareToRelease());

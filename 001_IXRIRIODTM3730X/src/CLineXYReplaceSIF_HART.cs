@@ -71,8 +71,8 @@ namespace IXRIRIO.DTM3730_X
             CLineXYReplaceSIF_HART control = new CLineXYReplaceSIF_HART(a_appEnv.VersionInformationName);
 
             // Filling the Layoutmanager
-            int bla = 0;
-            control.applyCreateParameters(a_args, a_appEnv, ref bla, true);
+            int nOffset = 0;
+            control.applyCreateParameters(a_args, a_appEnv, ref nOffset, true);
 
             control.checkAppEnv(a_appEnv);
             control.systemTag = a_appEnv.SystemTag;

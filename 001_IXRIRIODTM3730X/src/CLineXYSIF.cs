@@ -251,11 +251,11 @@ namespace IXRIRIO.DTM3730_X
             CLineXYSIF control = new CLineXYSIF(a_appEnv.VersionInformationName);
 
             // Filling the Layoutmanager
-            int bla = 0;
-            control.applyCreateParameters(a_args, a_appEnv, ref bla, true);
+            int nOffset = 0;
+            control.applyCreateParameters(a_args, a_appEnv, ref nOffset, true);
 
             // Filling the Tablemanager
-            control.applyDataParameters(a_args, ref bla, true);
+            control.applyDataParameters(a_args, ref nOffset, true);
 
             control.systemTag = a_appEnv.SystemTag;
             control.restoreUserSettings();

@@ -87,7 +87,7 @@ namespace IXRIRIO.DTM3730_X
             {
                 return;
             }
-            if (!m_strCommItemsHash.ContainsKey(((ICommunicationItemEventArgs)a_args).Item))
+            if (!m_strCommItemsHash.ContainsKey(a_args.Item))
             {
                 return;
             }
@@ -99,11 +99,11 @@ namespace IXRIRIO.DTM3730_X
                 BeginInvoke(del, parameters);
                 return;
             }
-            if (m_strCommItemsHash[((ICommunicationItemEventArgs)a_args).Item] == null)
+            if (m_strCommItemsHash[a_args.Item] == null)
             {
                 m_nReadCount++;
             }
-            m_strCommItemsHash[((ICommunicationItemEventArgs)a_args).Item] = a_args.DoubleValue;
+            m_strCommItemsHash[a_args.Item] = a_args.DoubleValue;
             if (m_nReadCount == m_strCommItemsHash.Count)
             {
                 foreach(CGraphInfo graphInfo in m_graphInfos)

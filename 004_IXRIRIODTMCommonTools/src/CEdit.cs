@@ -34,7 +34,7 @@ namespace IXRIRIO.DTMCommonTools
         /// <param name="a_ReadEventArgs"></param>
         static void communication_ReadAsyncEvent(MIDETRA.DTM.PrivateFunctions.IReadItemEventArgs a_ReadEventArgs)
         {
-            if (((ICommunicationItemEventArgs)a_ReadEventArgs).Item != m_strCurrentReadItem)
+            if (a_ReadEventArgs.Item != m_strCurrentReadItem)
                 return;
             m_strReadAsyncValue = a_ReadEventArgs.Value;
             m_communicationEvent.Set();

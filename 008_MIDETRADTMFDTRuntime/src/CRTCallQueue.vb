@@ -160,7 +160,11 @@ Public Class CRTCallQueue
     Finally
       'If we get here because we had an exception, reset m_AsyncQueueThread to no longer
       '  indicate the processing thread is running
-      m_AsyncQueueThread = Nothing
+      SyncLock m_AsyncQueue
+        If m_AsyncQueueThread Is Thread.CurrentThread Then
+          m_AsyncQueueThread = Nothing
+        End If
+      End SyncLock
     End Try
   End Sub
 #End Region

@@ -270,18 +270,21 @@ Imports MIDETRA.DTM.FDT.Runtime.Comm
     Private Sub HandleShutdownState()
         If m_ShutDownInvokeId.Length > 0 And Not m_ShutDownOriginator Is Nothing Then
             Dim anInvokeId As String = m_ShutDownInvokeId
+            Dim anOriginator As IRTProgress = m_ShutDownOriginator
             ' The id is cleared before the callback, so a re-entrant call cannot report the same
             ' shutdown twice.
             m_ShutDownInvokeId = ""
+            m_ShutDownOriginator = Nothing
             System.Threading.Monitor.Exit(m_CommLock)
             Try
-                m_ShutDownOriginator.OnProcessFinished(anInvokeId, Nothing)
+                anOriginator.OnProcessFinished(anInvokeId, Nothing)
             Finally
                 System.Threading.Monitor.Enter(m_CommLock)
             End Try
+        Else
+            m_ShutDownInvokeId = ""
+            m_ShutDownOriginator = Nothing
         End If
-        m_ShutDownInvokeId = ""
-        m_ShutDownOriginator = Nothing
     End Sub
 
     Private Sub ResetComm(Optional ByVal abKeepRequests As Boolean = False)
@@ -694,11 +697,13 @@ Imports MIDETRA.DTM.FDT.Runtime.Comm
 
     Public Function GetGroupTransactionStatus(ByVal aGroupId As String) As CRTTransaction.RTTransactionStatusCode
         Dim aGroup As CRTRequestGroup
-        Try
-            aGroup = m_GrpColl.Item(aGroupId)
-        Catch ex As Exception
-            aGroup = Nothing
-        End Try
+        SyncLock m_CommLock
+            Try
+                aGroup = m_GrpColl.Item(aGroupId)
+            Catch ex As Exception
+                aGroup = Nothing
+            End Try
+        End SyncLock
         If aGroup Is Nothing Then
             Return CRTTransaction.RTTransactionStatusCode.tscInternalErr
         Else
@@ -719,11 +724,13 @@ Imports MIDETRA.DTM.FDT.Runtime.Comm
 
     Public Function GetGroupExtraData(ByVal aGroupId As String) As Object
         Dim aGroup As CRTRequestGroup
-        Try
-            aGroup = m_GrpColl.Item(aGroupId)
-        Catch ex As Exception
-            aGroup = Nothing
-        End Try
+        SyncLock m_CommLock
+            Try
+                aGroup = m_GrpColl.Item(aGroupId)
+            Catch ex As Exception
+                aGroup = Nothing
+            End Try
+        End SyncLock
         If Not aGroup Is Nothing Then Return aGroup.ExtraData
     End Function
 

@@ -160,7 +160,7 @@ Public Class CRTDefaultTranslator
       ' Nothing.
       If aKeyAttribute = Nothing OrElse aKeyAttribute.Length = 0 OrElse aKeyAttribute = RT_KEYATTR Then
         'key attribute is default or omitted
-        aDictKey = "VAL_" & aKey.ToUpper
+        aDictKey = "VAL_" & aKey.ToUpperInvariant
         Return True
       End If
     End If

@@ -906,7 +906,7 @@ Public Class CRTByteStream
         ' string shorter than four characters yields Nothing.
         Dim nLen As Integer = aValue.Length \ 4
         ' Upper-casing moves lower-case letters into the packable range 32..95.
-        aValue = aValue.ToUpper()
+        aValue = aValue.ToUpperInvariant()
         Dim nCharIndex As Integer = 0
         For nGroupIndex As Integer = 1 To nLen
             Dim v1 As Integer = Convert.ToInt32(aValue.Chars(nCharIndex))

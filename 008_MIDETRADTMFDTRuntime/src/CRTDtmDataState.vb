@@ -153,6 +153,8 @@ Public Class CRTDtmDataState
                        m_RTContext.DtmInterface.FdtState() = CRTDtmInterface.RTDtmFdtState.dfsCommunicationSet Then
                         If Not LockData() Then
                             m_RTContext.LogErrorMessage(m_RTContext.GetRuntimeDictionaryMessage("cannot_lock_data_set"))
+                        Else
+                            m_bDataPersistLockHeld = True
                         End If
                         ' The flag is cleared whether or not the lock succeeded. A failure is
                         ' logged, not retried.
@@ -161,10 +163,11 @@ Public Class CRTDtmDataState
                         m_bDataPersistLockRequired = True
                     End If
                 ElseIf m_DataPersistState = IRTPersist.RTDataPersistState.dpsPersistent Then
-                    ' A deferred lock was never taken, so there is nothing to release.
-                    If Not m_bDataPersistLockRequired Then
+                    ' A deferred or refused lock was never taken, so there is nothing to release.
+                    If m_bDataPersistLockHeld Then
                         UnlockData()
                     End If
+                    m_bDataPersistLockHeld = False
                     m_bDataPersistLockRequired = False
                 End If
             End If
@@ -172,6 +175,7 @@ Public Class CRTDtmDataState
     End Property
 
     Private m_bDataPersistLockRequired As Boolean = False
+    Private m_bDataPersistLockHeld As Boolean = False
     Dim m_FdtDataSetState As RTDtmDataSetState = RTDtmDataSetState.dssDefault
     Private m_nLocked As Integer = 0
 
@@ -209,6 +213,7 @@ Public Class CRTDtmDataState
                     ' The whole nested count is dropped in one step, and any foreign lock is
                     ' forgotten without raising FdtUnlock.
                     m_nLocked = 0
+                    m_bDataPersistLockHeld = False
                 End If
                 m_bForeignLocked = False
             ElseIf aNewValue <> aOldValue Then
@@ -265,7 +270,7 @@ Public Class CRTDtmDataState
                 Dim param As New CRTDtmParamPersist()
                 If param.ReadPrivatePersistenceXML(m_RTContext, aParameter, Me) Then
                     ' The data now matches the persisted parameter, so the state returns to
-                    ' Persistent, which releases this instance's lock unless it was deferred.
+                    ' Persistent, which releases this instance's lock unless it was deferred or refused.
                     ' Exceptions are swallowed.
                     Me.DataPersistState = IRTPersist.RTDataPersistState.dpsPersistent
                     m_RTContext.DtmInterface.DtmEvent _

@@ -186,8 +186,8 @@ Public Class CRTDtmFunctions
         Dim aWorkXMLString As String = String.Empty
         Try
 
-            ' Only ApplicationException is caught below. A Nothing context, an unknown LCID, a
-            ' non-numeric functionId or a duplicate functionId all raise other exception
+            ' Only ApplicationException is caught below. A Nothing context, an unknown LCID or a
+            ' non-numeric functionId all raise other exception
             ' types, and these reach the caller.
             With RTContext.XMLHelpers
 
@@ -221,12 +221,11 @@ Public Class CRTDtmFunctions
                 CRTDictResolver.ResolveDictionaryReferences(RTContext, aWorkXMLString, "DTMFunctions")
 
                 ' All substitutions must be finished before parsing. The function cache is
-                ' then cleared, so each call rebuilds it from this document only, and
-                ' GetCachedFunctionInfo reflects only the most recent CreateXML.
+                ' kept across calls, so GetCachedFunctionInfo reflects every document
+                ' built by CreateXML.
                 Dim aDocOut As XmlDocument = .CreateDocFromXML(aWorkXMLString)
 
                 ' Fill the FunctionInfo hash 
-                m_Functions.Clear()
 
                 ' Apply user defined function filters, if any:
                 Dim aStatusNodes As XmlNodeList = .SelectNodes(aDocOut.DocumentElement, _
@@ -292,9 +291,10 @@ Public Class CRTDtmFunctions
                                                     CType(nodeIdIter, XmlAttribute).Value)
                             Next
                         End With
-                        ' Hashtable.Add throws ArgumentException when a functionId occurs
-                        ' twice in one document.
-                        m_Functions.Add(aFunctionInfo.FunctionId, aFunctionInfo)
+                        ' A functionId is cached at its first occurrence only.
+                        If Not m_Functions.ContainsKey(aFunctionInfo.FunctionId) Then
+                            m_Functions.Add(aFunctionInfo.FunctionId, aFunctionInfo)
+                        End If
 
                         ' Note, that a renaming filter newName would cause a dictionary
                         ' resolve issue, if any enumerated function filter name decision
@@ -435,7 +435,7 @@ Public Class CRTDtmFunctions
     ''' <param name="aFunctionId">FunctionId to look up the CRTFunctionInfo object for.</param>
     ''' <returns>The CRTFunctionInfo object cached for aFunctionId or Nothing if none available.</returns>
     Public Function GetCachedFunctionInfo(ByVal aFunctionId As Integer) As CRTFunctionInfo
-        ' This returns Nothing when the id was not part of the last document built by
+        ' This returns Nothing when the id was not part of any document built by
         ' CreateXML.
         Return CType(m_Functions.Item(aFunctionId), CRTFunctionInfo)
     End Function

@@ -91,4 +91,29 @@ Public Class XmlFormsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub FunctionListsKeepEveryFunctionOfEachDocument()
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "XMLForms" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sDir)
+        Try
+            Dim sForm As String = "<FDT xmlns=""x-schema:DTMFunctionsSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" " &
+                "xmlns:appId=""x-schema:FDTApplicationIdSchema.xml""><Functions>{0}</Functions></FDT>"
+            Dim sFunction As String = "<Function fdt:name=""{0}"" functionId=""{1}""><Status enabled=""1""/>" &
+                "<appId:ApplicationId applicationId=""{2}""/></Function>"
+            ' One id may serve two functions whose applications are disjoint.
+            File.WriteAllText(Path.Combine(sDir, "DTMFunctions.xml"), String.Format(sForm,
+                String.Format(sFunction, "Parameterize", 1, "fdtOfflineParameterize") & String.Format(sFunction, "Diagnose", 1, "fdtDiagnosis")))
+            File.WriteAllText(Path.Combine(sDir, "MoreFunctions.xml"), String.Format(sForm, String.Format(sFunction, "Reset", 10, "fdtOfflineParameterize")))
+            m_Context.XmlHelpers.XMLFormPath = sDir
+            Dim oFunctions As New CRTDtmFunctions
+
+            Assert.Contains("Diagnose", oFunctions.CreateXML(m_Context, "DTMFunctions", CRTOperationPhase.RTDtmOperationPhase.dopCommissioning))
+            Assert.Contains("Reset", oFunctions.CreateXML(m_Context, "MoreFunctions", CRTOperationPhase.RTDtmOperationPhase.dopCommissioning))
+            Assert.Equal("Parameterize", oFunctions.GetCachedFunctionInfo(1).Name)
+            Assert.Equal("Reset", oFunctions.GetCachedFunctionInfo(10).Name)
+        Finally
+            Directory.Delete(sDir, True)
+        End Try
+    End Sub
+
 End Class

@@ -262,10 +262,10 @@ Public Class CRTDtmParameters
                                         "DtmDevice/ExportedVariables/fdt:DtmVariables", _
                                         False, Nothing), _
                       Nothing, aParameterList, aParameterList.First) Then
-                    ' If writing the variables fails, xmlResource keeps the template text from
-                    ' before the channel references and variables were added, and that text is
-                    ' returned.
                     xmlResource = xmlDoc.OuterXml()
+                Else
+                    ' If writing the variables fails, an empty string is returned.
+                    xmlResource = String.Empty
                 End If
 
                 result = xmlResource

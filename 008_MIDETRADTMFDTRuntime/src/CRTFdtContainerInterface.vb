@@ -304,7 +304,7 @@ Public Class CRTFdtContainerInterface
 
         ' The counter is raised only after the guard, and the Finally block lowers it. The early
         ' Returns for queued and lemOff messages therefore still leave it balanced.
-        s_inprocess += 1
+        System.Threading.Interlocked.Increment(s_inprocess)
         Tracer.EnterMethod(aMethod, systemTag, errorMessage)
 
         Try
@@ -322,7 +322,9 @@ Public Class CRTFdtContainerInterface
                 ' Queued messages stay until LogErrorsMode is switched to lemOn or a container is
                 ' assigned while the mode is lemOn. The lemQueue mode itself never drains the
                 ' queue.
-                m_MessageQueue.Enqueue(errorMessage)
+                SyncLock m_MessageQueue.SyncRoot
+                    m_MessageQueue.Enqueue(errorMessage)
+                End SyncLock
                 Tracer.ReportMessage(aMethod, errorMessage, "queues message", ITracer.RTSeverity.inform)
                 Return
             Else
@@ -356,7 +358,7 @@ Public Class CRTFdtContainerInterface
             Tracer.ReportException(ex)
         Finally
             Tracer.LeaveMethod()
-            s_inprocess -= 1
+            System.Threading.Interlocked.Decrement(s_inprocess)
         End Try
     End Sub
 
@@ -380,8 +382,11 @@ Public Class CRTFdtContainerInterface
             Dim errorMessage As String
             ' Messages leave in arrival order. If the container throws, the loop stops: the
             ' message just dequeued is gone and the rest stay queued.
-            Do While m_MessageQueue.Count > 0
-                errorMessage = CStr(m_MessageQueue.Dequeue())
+            Do
+                SyncLock m_MessageQueue.SyncRoot
+                    If m_MessageQueue.Count = 0 Then Exit Do
+                    errorMessage = CStr(m_MessageQueue.Dequeue())
+                End SyncLock
                 ' RTContext.SystemTag is read on every iteration, so messages are replayed under
                 ' the tag current at flush time, not the one they were raised with.
                 CType(m_FdtContainer, Jigfdt.Fdt100.IDtmEvents).OnErrorMessage(RTContext.SystemTag, errorMessage)

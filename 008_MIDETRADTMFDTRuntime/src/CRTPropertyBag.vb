@@ -154,8 +154,7 @@ Public Class CRTPropertyBag
                 m_Properties.Remove(aPropertyName)
             Catch
             End Try
-        End If
-        If TypeOf aValue Is ICloneable Then
+        ElseIf TypeOf aValue Is ICloneable Then
             m_Properties.Item(aPropertyName) = CType(aValue, ICloneable).Clone()
         Else
             m_Properties.Item(aPropertyName) = aValue

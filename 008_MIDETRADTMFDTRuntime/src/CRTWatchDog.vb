@@ -69,11 +69,13 @@ Public Class CRTWatchDog
                     ' plus 1000 becomes MaxValue. Time is counted in cycles: with a timeout of
                     ' 10000 and a cycle of 1000, the task finishes on the 10th cycle, and time
                     ' spent in callbacks is not counted.
-                    If Task.EllapsedTime > (Int32.MaxValue - m_CycleTime) Then
-                        Task.EllapsedTime = Int32.MaxValue
-                    Else
-                        Task.EllapsedTime += m_CycleTime
-                    End If
+                    SyncLock Task
+                        If Task.EllapsedTime > (Int32.MaxValue - m_CycleTime) Then
+                            Task.EllapsedTime = Int32.MaxValue
+                        Else
+                            Task.EllapsedTime += m_CycleTime
+                        End If
+                    End SyncLock
                     Dim bPerformFinish As Boolean = False
                     Dim bHasTimedOut As Boolean = False
                     If Task.TaskAliveEvent IsNot Nothing AndAlso _
@@ -95,7 +97,9 @@ Public Class CRTWatchDog
                             bRemove = False
                         End If
                         If bRemove Then
-                            RemoveTask(Task.TaskId)
+                            SyncLock m_Tasks
+                                If m_Tasks(Task.TaskId) Is Task Then m_Tasks.Remove(Task.TaskId)
+                            End SyncLock
                         Else
                             Task.EllapsedTime = 0 'restart  
                         End If
@@ -139,8 +143,8 @@ Public Class CRTWatchDog
             m_Tasks(aTaskId) = Task
             If m_WatchDogThread Is Nothing Then
                 m_WatchDogThread = New Thread(AddressOf RunWatchDog)
-                m_nWatchDogThreads += 1
-                m_WatchDogThread.Name = THREAD_NAME_PREFIX & m_nWatchDogThreads
+                m_WatchDogThread.IsBackground = True
+                m_WatchDogThread.Name = THREAD_NAME_PREFIX & Interlocked.Increment(m_nWatchDogThreads)
                 m_WatchDogThread.Start()
             End If
         End SyncLock
@@ -155,11 +159,13 @@ Public Class CRTWatchDog
     Public Sub RestartTask(ByVal aTaskId As Object)
         Dim Task As CRTWatchDogTask
         SyncLock m_Tasks
-            ' An unknown id finds Nothing and is ignored. The reset happens outside the lock.
+            ' An unknown id finds Nothing and is ignored. The reset happens outside the table lock.
             Task = CType(m_Tasks(aTaskId), CRTWatchDogTask)
         End SyncLock
         If Task IsNot Nothing Then
-            Task.EllapsedTime = 0
+            SyncLock Task
+                Task.EllapsedTime = 0
+            End SyncLock
         End If
     End Sub
 

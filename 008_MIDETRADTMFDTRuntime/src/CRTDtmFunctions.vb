@@ -232,7 +232,7 @@ Public Class CRTDtmFunctions
                   "Functions//Status", False, Nothing)
                 ' Every Status element under Functions, at any depth, is treated as belonging
                 ' to its direct parent element.
-                For Each aStatusNode As XmlElement In aStatusNodes
+                For Each aStatusNode As XmlElement In aStatusNodes.Cast(Of XmlElement)().ToArray()
 
                     Dim aFunctionNode As XmlElement = CType(aStatusNode.ParentNode, XmlElement)
                     Dim sFunctionId As String = aFunctionNode.GetAttribute("functionId")

@@ -95,7 +95,7 @@ Public Class CRTXmlHelpers
         Else
 
           'Use the schema path files if available (shared directory)
-          If File.Exists(m_XmlHelpers.SchemaPath & relativeUri) Then
+          If m_XmlHelpers.SchemaPath.Length > 0 AndAlso File.Exists(m_XmlHelpers.SchemaPath & relativeUri) Then
 
             ' Plain concatenation works because SchemaPath always ends in a separator once it is
             ' set. A schema found here resolves to the shared copy wherever the referring document
@@ -1114,7 +1114,7 @@ Return_Value:
             If Not xnl Is Nothing Then
                 Dim xnCurr As XmlNode
 
-                For Each xnCurr In xnl
+                For Each xnCurr In xnl.Cast(Of XmlNode)().ToArray()
                     RemoveAnyXmlNode(xnCurr)
                     ' The result stays Nothing when nothing matched. Otherwise it is the selected
                     ' list, whose nodes are now detached.
@@ -1830,7 +1830,7 @@ Return_Value:
 
                         'Cut & replace the translated value
                         '---------------------------------------
-                        aStr = aStr.Remove(iVarStartPos, iVarEndPos - iVarStartPos + 1).Insert(iVarStartPos, sTrimmedText)
+                        aStr = aStr.Remove(iVarStartPos, Math.Min(iVarEndPos, aStr.Length - 1) - iVarStartPos + 1).Insert(iVarStartPos, sTrimmedText)
 
                         'Reposition the search start position
                         iSearchPos = iVarStartPos + sTrimmedText.Length
@@ -1850,7 +1850,7 @@ Return_Value:
 
             'Just skip the variable if not parsed
             '-------------------------------------
-            iSearchPos = iVarEndPos + 1
+            iSearchPos = Math.Min(iVarEndPos + 1, aStr.Length)
             'Reiterate
         End While
 

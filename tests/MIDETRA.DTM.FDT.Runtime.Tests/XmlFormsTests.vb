@@ -116,4 +116,25 @@ Public Class XmlFormsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub BuiltInTextsReplaceFormTagsAlsoUnclosedAndUnderATurkishCulture()
+        Dim oHelpers As New CRTXmlHelpers
+        Dim aUnknown As String() = Nothing
+        Dim sText As String = "Error: $(xml_read_error"
+        Assert.True(oHelpers.TranslateFormTags(New CRTDefaultTranslator, sText, "Runtime", Nothing, aUnknown))
+        Assert.Equal("Error: Error reading XML.", sText)
+        sText = "Error: $(no_such_text"
+        Assert.False(oHelpers.TranslateFormTags(New CRTDefaultTranslator, sText, "Runtime", Nothing, aUnknown))
+
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("tr-TR")
+        Try
+            sText = "$(invalid_data_format)"
+            Assert.True(oHelpers.TranslateFormTags(New CRTDefaultTranslator, sText, "Runtime", Nothing, aUnknown))
+            Assert.Equal("Invalid data format.", sText)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
+        End Try
+    End Sub
+
 End Class

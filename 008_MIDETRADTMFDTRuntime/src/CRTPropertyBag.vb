@@ -26,6 +26,12 @@ Public Class CRTPropertyBag
             Dim typeToDeserialize As Type
             typeToDeserialize = Type.GetType(typeName + ", " + assemblyName)
             If typeToDeserialize Is Nothing Then typeToDeserialize = Type.GetType(typeName)
+            ' Only the types a property bag holds are created: its Hashtable, strings, primitives
+            ' and enums. Any other type in the stream is refused.
+            If typeToDeserialize Is Nothing OrElse Not (typeToDeserialize Is GetType(Hashtable) OrElse typeToDeserialize Is GetType(String) _
+                    OrElse typeToDeserialize.IsPrimitive OrElse typeToDeserialize.IsEnum) Then
+                Throw New SerializationException("Type not allowed in a property bag: " & typeName)
+            End If
             Return typeToDeserialize
         End Function 'BindToType
     End Class 'CRTDeserializationBinder

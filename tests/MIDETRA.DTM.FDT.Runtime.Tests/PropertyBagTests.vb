@@ -38,6 +38,21 @@ Public Class PropertyBagTests
         Assert.Equal(New Integer() {1031}, oCopy.ReadProperty("Ids"))
     End Sub
 
+    <Fact>
+    Public Sub LoadingCreatesOnlyTheTypesABagHolds()
+        Dim oBag As New CRTPropertyBag
+        oBag.WriteProperty("DataSetState", CRTDtmDataState.RTDtmDataSetState.dssValidModified)
+        Dim oCopy As New CRTPropertyBag
+        oCopy.Contents = oBag.Contents
+        Assert.Equal(CRTDtmDataState.RTDtmDataSetState.dssValidModified, oCopy.ReadProperty("DataSetState"))
+
+        Dim oStored As New Collections.Hashtable
+        oStored("Version") = New Version(1, 2)
+        Dim ms As New MemoryStream
+        Call New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(ms, oStored)
+        Assert.Throws(Of System.Runtime.Serialization.SerializationException)(Sub() oCopy.Contents = ms.ToArray())
+    End Sub
+
     ''' <summary>
     ''' The storage stream a frame hands to IPersistStreamInit Load/Save, kept in memory.
     ''' </summary>

@@ -80,7 +80,7 @@ Public Class ByteStreamTests
     Public Sub EmptyDatesUseTheirMarkers()
         Dim s As New CRTByteStream
         s.WriteDate(Nothing, DateCoding.bsdcHARTDate)
-        s.WriteBytes(New Byte() {}, 7)
+        s.WriteDate(Nothing, DateCoding.bsdcDPV1Date)
         Assert.Equal(New Byte() {&HFA, &HFA, &HFA, 0, 0, 0, 0, 0, 0, 0}, s.Bytes)
         s.Position = 0
         Assert.Equal(DateTime.MinValue, s.ReadDate(DateCoding.bsdcHARTDate))

@@ -1049,20 +1049,25 @@ Public Class CRTByteStream
                     .Write(CByte(nYear))
                 End If
             ElseIf (aEncoding = RTByteStreamDateCoding.bsdcDPV1Date) OrElse (aEncoding = RTByteStreamDateCoding.bsdcFFDate) Then
-                ' Seconds and milliseconds share one big-endian word; 56.789 s gives 56789 =
-                ' &HDDD5, written as DD D5.
-                Dim nValue As Integer = aValue.Second * 1000 + aValue.Millisecond
-                .Write(CByte(nValue \ 256))
-                .Write(CByte(nValue Mod 256))
-                .Write(CByte(aValue.Minute))
-                .Write(CByte(aValue.Hour))
-                ' The weekday goes into the top three bits, Monday = 1 through Sunday = 7;
-                ' DayOfWeek counts Sunday as 0, hence (+6) Mod 7 + 1. Sunday the 31st gives 31 + 7
-                ' * 32 = 255, which still fits a byte.
-                .Write(CByte(aValue.Day + (((CInt(aValue.DayOfWeek) + 6) Mod 7 + 1) << 5)))
-                .Write(CByte(aValue.Month))
-                ' Only two year digits are stored; ReadDate expands them again.
-                .Write(CByte(aValue.Year Mod 100))
+                If aValue = Nothing Then
+                    ' Empty date: the all-zero time stamp, which ReadDate turns back into MinValue.
+                    .Write(New Byte(6) {})
+                Else
+                    ' Seconds and milliseconds share one big-endian word; 56.789 s gives 56789 =
+                    ' &HDDD5, written as DD D5.
+                    Dim nValue As Integer = aValue.Second * 1000 + aValue.Millisecond
+                    .Write(CByte(nValue \ 256))
+                    .Write(CByte(nValue Mod 256))
+                    .Write(CByte(aValue.Minute))
+                    .Write(CByte(aValue.Hour))
+                    ' The weekday goes into the top three bits, Monday = 1 through Sunday = 7;
+                    ' DayOfWeek counts Sunday as 0, hence (+6) Mod 7 + 1. Sunday the 31st gives 31 + 7
+                    ' * 32 = 255, which still fits a byte.
+                    .Write(CByte(aValue.Day + (((CInt(aValue.DayOfWeek) + 6) Mod 7 + 1) << 5)))
+                    .Write(CByte(aValue.Month))
+                    ' Only two year digits are stored; ReadDate expands them again.
+                    .Write(CByte(aValue.Year Mod 100))
+                End If
             Else
                 Throw New ArgumentException("Invalid encoding parameter")
             End If

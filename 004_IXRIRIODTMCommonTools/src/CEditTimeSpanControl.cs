@@ -285,9 +285,10 @@ namespace IXRIRIO.DTMCommonTools {
 			maxValue = maxValue / a_nModifier;
 			
 			// Casting to uint wraps negative values to large numbers instead of rejecting them.
-			time = (uint) a_nValue;
+			// The limits are stored first: setting time raises ValueChanged, which clamps to them.
 			minTime = (uint) minValue;
 			maxTime = (uint) maxValue;
+			time = (uint) a_nValue;
 			flagString = a_data[4].Value;
 		}
 		/// <summary>

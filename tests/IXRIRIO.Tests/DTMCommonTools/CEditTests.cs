@@ -83,6 +83,11 @@ namespace IXRIRIO.Tests.DTMCommonTools
             ctl.UpdateDataFromExternalControl(args, new CEnv());
             Assert.Equal("100000", args[0].Value);
             Assert.StartsWith("The time span is above the maximum of 1.03:46:40", find(ctl, "m_ctrlStatusLabel").Text);
+
+            // the host reloads with a new range that the value lies in, above the old maximum
+            ctl.UpdateDataToExternalControl(CArg.of(200000, 1, 150000, 300000, "DHMS"), new CEnv());
+            ctl.UpdateDataFromExternalControl(args, new CEnv());
+            Assert.Equal("200000", args[0].Value);
         }
 
         [Fact]

@@ -34,7 +34,7 @@ namespace IXRIRIO.DTMCommonTools
                     foreignTrimChar = Convert.ToChar(Convert.ToInt16(a_data[3].Value, 16));
                 }
                 int length = a_data[2].IntValue;
-                return a_data[1].Value + new string(foreignTrimChar, length - a_data[1].Value.Length);
+                return a_data[1].Value + new string(foreignTrimChar, Math.Max(0, length - a_data[1].Value.Length));
             }
         }
 

@@ -12,6 +12,7 @@ namespace IXRIRIO.Tests.DTMCommonTools
             Assert.Equal("ABC", CConvert.ConvertFilterSequence(CArg.of(1, "ABC###", 6, "#"), new CEnv()));
             Assert.Equal("AB", CConvert.ConvertFilterSequence(CArg.of(1, "AB\0x  ", 6, "0x20"), new CEnv()));
             Assert.Equal("ABC###", CConvert.ConvertFilterSequence(CArg.of(0, "ABC", 6, "#"), new CEnv()));
+            Assert.Equal("ABCDEFG", CConvert.ConvertFilterSequence(CArg.of(0, "ABCDEFG", 6, "#"), new CEnv()));
         }
 
         [Fact]
